@@ -4,7 +4,6 @@ Imports System.Security.Principal
 Imports System.Web.Configuration
 Imports System.Diagnostics
 Imports System.Web.Hosting
-Imports System.Web
 Imports System.Security.Permissions
 
 Public Class AppPool

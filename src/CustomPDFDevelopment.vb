@@ -87,8 +87,8 @@ Public Class CustomPDFDevelopment
 
         ' The table must be added before Close; nothing can be added to the document after it is
         ' closed.
-        Doc.Add(table)
-        Doc.Close()
+        l1.Add(table)
+        l1.Close()
         Me.DocumentBytes = PDFStream.GetBuffer()
 
     End Sub

@@ -1,0 +1,1 @@
+<%@ WebService Language="VB" CodeBehind="ReportExportService.asmx.vb" Class="ReportExportService" %>
