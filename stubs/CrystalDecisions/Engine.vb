@@ -28,11 +28,12 @@ Namespace CrystalDecisions.CrystalReports.Engine
                 Dim doc As New Document(PageSize.A4)
                 PdfWriter.GetInstance(doc, fs)
                 doc.Open()
-                doc.Add(New Paragraph("Report: " & Path.GetFileName(_FileName)))
-                doc.Add(New Paragraph("Record selection formula: " & RecordSelectionFormula))
+                Dim font As Font = FontFactory.GetFont(FontFactory.HELVETICA, 8)
+                doc.Add(New Paragraph("Report: " & _FileName, font))
+                doc.Add(New Paragraph("Record selection formula: " & RecordSelectionFormula, font))
                 For Each objTable As Table In Database.Tables
                     Dim objConn As ConnectionInfo = objTable.LogOnInfo.ConnectionInfo
-                    doc.Add(New Paragraph("Table logged on to server " & objConn.ServerName & ", database " & objConn.DatabaseName))
+                    doc.Add(New Paragraph("Table logged on to server " & objConn.ServerName & ", database " & objConn.DatabaseName, font))
                 Next
                 doc.Close()
             End Using
