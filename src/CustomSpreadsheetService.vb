@@ -153,6 +153,7 @@ Public Class CustomSpreadsheetService
 
         'Apply Pattern fill
         If ApplyFill Then
+            worksheet.Cells(cellRangeName).Style.Fill.PatternType = ExcelFillStyle.Solid
             worksheet.Cells(cellRangeName).Style.Fill.BackgroundColor.SetColor(Color.FromName(_PatternFill))
         End If
 
@@ -279,6 +280,7 @@ Public Class CustomSpreadsheetService
 
         'Apply Pattern fill
         If ApplyFill Then
+            worksheet.Cells(cellRangeName).Style.Fill.PatternType = ExcelFillStyle.Solid
             worksheet.Cells(cellRangeName).Style.Fill.BackgroundColor.SetColor(Color.FromName(_PatternFill))
         End If
 
@@ -424,6 +426,7 @@ Public Class CustomSpreadsheetService
         End If
 
         If ApplyFill Then
+            worksheet.Cells(ExcelRang).Style.Fill.PatternType = ExcelFillStyle.Solid
             worksheet.Cells(ExcelRang).Style.Fill.BackgroundColor.SetColor(Color.FromName(_PatternFill))
         End If
 
