@@ -70,12 +70,7 @@ Public Class HostTests
     End Function
 
     Private Shared Function ExcelData() As DataSet
-        Dim ds As New DataSet
-        ds.Tables.Add("Unused")
-        Dim header As DataTable = ds.Tables.Add("Header")
-        header.Columns.Add("Company")
-        header.Columns.Add("Period")
-        header.Rows.Add("Acme Builders", "April 2026")
+        Dim ds As DataSet = PdfReportTests.HeaderData()
         Dim data As DataTable = ds.Tables.Add("Data")
         data.Columns.Add("Name")
         data.Columns.Add("Amount", GetType(Decimal))

@@ -34,13 +34,21 @@ Public Class PdfReportTests
         Return path
     End Function
 
-    Private Shared Function SalesData() As DataSet
+    ''' <summary>
+    ''' A DataSet whose Tables(1) holds the report's header lines; the tests add the rest.
+    ''' </summary>
+    Public Shared Function HeaderData() As DataSet
         Dim ds As New DataSet
         ds.Tables.Add("Unused")
         Dim header As DataTable = ds.Tables.Add("Header")
         header.Columns.Add("Company")
         header.Columns.Add("Period")
         header.Rows.Add("Acme Builders", "April 2026")
+        Return ds
+    End Function
+
+    Private Shared Function SalesData() As DataSet
+        Dim ds As DataSet = HeaderData()
         Dim data As DataTable = ds.Tables.Add("Data")
         data.Columns.Add("RegionId", GetType(Integer))
         data.Columns.Add("Region")
