@@ -12,15 +12,11 @@ Public Class ITextLetterBase
 
     Public HeaderFontSize As Integer
     Public HeaderFontWeight As Integer
-    Public FooterFontSize As Integer
-    Public FooterFontWeight As Integer
 
     Public Sub New(ByVal leftmargin As Integer, ByVal rightmargin As Integer, ByVal PageSize As String, ByVal ReportTitle As String, ByVal PageIndex As Integer, ByVal Font As String, ByVal HeaderFontSize As Integer, ByVal HeaderFontWeight As Integer, ByVal FooterFontSize As Integer, ByVal FooterFontWeight As Integer, ByVal Orientation As Integer)
         MyBase.New(leftmargin, rightmargin, 10, 10, PageSize, ReportTitle, PageIndex, Font, Orientation)
         Me.HeaderFontSize = HeaderFontSize
         Me.HeaderFontWeight = HeaderFontWeight
-        Me.FooterFontSize = FooterFontSize
-        Me.FooterFontWeight = FooterFontWeight
         fontFooter = FontFactory.GetFont(Font, FooterFontSize, FooterFontWeight)
     End Sub
 
