@@ -46,7 +46,7 @@ Public Class AppPool
             Dim cmdPath As String = ""
             cmdPath = Web.HttpContext.Current.Request.MapPath("RecycleAppPoolWithService.bat")
             objLog.WriteToFile("Invoking : " & cmdPath)
-            Process.Start(cmdPath, strRecycleServerUserName, objsecurestring, strRecycleServerDomainName)
+            Process.Start(cmdPath, strRecycleServerUserName, objsecurestring, strRecycleServerDomainName).Dispose()
             objLog.WriteToFile("AppPoolClass : End Recycling")
 
             Return ""
@@ -107,7 +107,7 @@ Public Class AppPool
             Dim cmdPath As String = ""
             cmdPath = Web.HttpContext.Current.Request.MapPath("RecycleAppPoolWithService.bat")
             objLog.WriteToFile("InvokingWithService : " & cmdPath)
-            Process.Start(cmdPath, strReportsUserID, objsecurestring, strReportsUserDomainName)
+            Process.Start(cmdPath, strReportsUserID, objsecurestring, strReportsUserDomainName).Dispose()
             objLog.WriteToFile("AppPoolWithServiceClass : End Recycling")
             Return ""
         Catch ex As Exception

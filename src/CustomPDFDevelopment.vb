@@ -89,7 +89,7 @@ Public Class CustomPDFDevelopment
         ' closed.
         l1.Add(table)
         l1.Close()
-        Me.DocumentBytes = PDFStream.GetBuffer()
+        Me.DocumentBytes = PDFStream.ToArray()
 
     End Sub
 
@@ -173,6 +173,8 @@ Public Class CustomPDFDevelopment
                 ' Values come from the outer loop's current row, not from a table chosen by the
                 ' sub-table element.
                 xmlcell.CellText = Convert.ToString(DTRow(actnode.Attributes("CellText").Value))
+            Else
+                xmlcell.CellText = actnode.Attributes("CellText").Value
             End If
             ' Sub-table cells are always rendered as text, so nesting stops at this level.
             table.AddCell(CellDataCustomized(xmlcell, Font))
@@ -241,6 +243,8 @@ Public Class CustomPDFDevelopment
                             Case "Text"
                                 If xmlcell.FromSql = "Y" Then
                                     xmlcell.CellText = Convert.ToString(rowitem(actnode.Attributes("CellText").Value))
+                                Else
+                                    xmlcell.CellText = actnode.Attributes("CellText").Value
                                 End If
                                 table.AddCell(CellDataCustomized(xmlcell, Font))
                             Case "Table"
@@ -305,8 +309,8 @@ Public Class CustomPDFDevelopment
                                 ' DataTable.Compute sums the column named by the cell's CellText;
                                 ' the brackets allow spaces in the name. A column that is not
                                 ' numeric makes Compute throw. With no rows the result is DBNull,
-                                ' and CStr of DBNull throws.
-                                xmlcell.CellText = CStr(dt.Compute("Sum([" & xmlcell.CellText & "])", ""))
+                                ' which Convert.ToString turns into an empty cell.
+                                xmlcell.CellText = Convert.ToString(dt.Compute("Sum([" & xmlcell.CellText & "])", ""))
                                 table.AddCell(CellDataCustomized(xmlcell, Font))
                         End Select
                     Next

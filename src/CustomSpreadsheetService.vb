@@ -184,6 +184,7 @@ Public Class CustomSpreadsheetService
         Dim img As Image = Image.FromFile(ImageFile)
         Dim pic As OfficeOpenXml.Drawing.ExcelPicture = worksheet.Drawings.AddPicture("logo", img)
         pic.SetPosition(0, 0, 0, 0)
+        img.Dispose()
     End Sub
 
     ''' <summary>
@@ -221,9 +222,8 @@ Public Class CustomSpreadsheetService
             ' cellValue comes from ToString under the current culture, and TryParse reads it back
             ' under the same culture.
             If Double.TryParse(cellValue, val) Then
-                ' The number is stored as text in en-US form, with a period for the decimal point.
-                ' For example, 1234.5 is written as "1234.5" whatever the server culture.
-                worksheet.Cells(cellRangeName).Value = val.ToString(enUS)
+                ' The number is stored as a number, so the number format below applies to it.
+                worksheet.Cells(cellRangeName).Value = val
                 ApplyDataCellFormat(worksheet, cellRangeName, False, "", True, _NumberFormatId)
             End If
             ' Right alignment applies even when parsing failed.
@@ -442,6 +442,9 @@ Public Class CustomSpreadsheetService
             worksheet.Cells(ExcelRang).Style.WrapText = True
         End If
 
+        worksheet.Cells(ExcelRang).Style.HorizontalAlignment = HorizontalAlignment
+        worksheet.Cells(ExcelRang).Style.VerticalAlignment = VerticalAlignment
+
         ' AutoFit measures the cell contents at the time of the call, so call it after the values
         ' are written.
         If ApplyAutoFit Then
@@ -463,6 +466,7 @@ Public Class CustomSpreadsheetService
 
         Dim ReturnObjectArray As New ArrayList
         Dim log As Logger = Logger.GetInstance
+        Dim pck As ExcelPackage = Nothing
         Try
 
             ' For example, FileName "Sales" with ModuleId 3 gives <app
@@ -472,7 +476,7 @@ Public Class CustomSpreadsheetService
             ' includes ".xlsx".
             FileName = FileName & ".xlsx"
             Dim excelFile As FileInfo = New FileInfo(ExcelFilePath)
-            Dim pck As ExcelPackage = New ExcelPackage(excelFile)
+            pck = New ExcelPackage(excelFile)
             Dim workSheet As ExcelWorksheet = pck.Workbook.Worksheets.Add(FileName)
 
             log.WriteToFile("Account FilePath : " & ExcelFilePath)
@@ -598,6 +602,8 @@ Public Class CustomSpreadsheetService
             ReturnObjectArray.Add(ex.Message)
             log.WriteToFile("errorlogs " + ex.Message)
 
+        Finally
+            If pck IsNot Nothing Then pck.Dispose()
         End Try
         Return ReturnObjectArray
     End Function

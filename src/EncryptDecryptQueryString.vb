@@ -21,13 +21,13 @@ Public Class EncryptDecryptQueryString
             Dim objEncoding As Encoding = Encoding.UTF8
             Return objEncoding.GetString(ms.ToArray())
         Catch ex As Exception
-            Return ex.Message
+            Throw
         End Try
 
     End Function
 
     Public Function Encrypt(ByVal aValue As String) As String
-        Dim lValue As String = Encrypt(aValue, "ChangeMe")
+        Dim lValue As String = Encrypt(aValue, System.Configuration.ConfigurationManager.AppSettings("QueryStringEncryptionKey"))
 
         lValue = lValue.Replace("\n", "_sn")
         lValue = lValue.Replace("\b", "_sb")
@@ -62,7 +62,7 @@ Public Class EncryptDecryptQueryString
 
         lValue = lValue.Replace("_ep", "=")
 
-        Return Decrypt(lValue, "ChangeMe")
+        Return Decrypt(lValue, System.Configuration.ConfigurationManager.AppSettings("QueryStringEncryptionKey"))
     End Function
 
     Private Function Encrypt(ByVal stringToEncrypt As String, ByVal SEncryptionKey As String) As String

@@ -142,11 +142,12 @@ Public Class PDFDevelopment
                 Dim int_GroupingColumn1 As String = DirectCast(xmlMetaDoc.SelectSingleNode("//GroupingHeader1"), XmlElement).GetAttribute("GroupingColumn")
                 ' The GroupingColumn must be an Integer column without nulls, or Field(Of Integer)
                 ' throws. GroupBy keeps the order in which keys first appear, and the first row of
-                ' each group supplies the header values. CopyToDataTable throws
-                ' InvalidOperationException when ds.Tables(2) has no rows.
-                Dim grouping As System.Data.DataTable = ds.Tables(2).AsEnumerable().GroupBy(Of Integer)(Function(i) i.Field(Of Integer)(int_GroupingColumn1)) _
+                ' each group supplies the header values. With no rows in ds.Tables(2) there are no
+                ' groups, and the report holds only its headings.
+                Dim grouping As System.Data.DataTable = ds.Tables(2).Clone()
+                ds.Tables(2).AsEnumerable().GroupBy(Of Integer)(Function(i) i.Field(Of Integer)(int_GroupingColumn1)) _
                     .Select(Function(g) g.First()) _
-                    .CopyToDataTable()
+                    .CopyToDataTable(grouping, LoadOption.OverwriteChanges)
                 For Each exeRow As DataRow In grouping.Rows
                     For Each header_col As XmlNode In xmlheadergroupingcolumns
                         ' An empty Title gives an empty cell. Otherwise Title names a column in
@@ -287,10 +288,10 @@ Public Class PDFDevelopment
             End If
         End If
         Document.Add(MainTable)
-        ' The document must be closed before the buffer is read. Closing finishes writing the PDF,
+        ' The document must be closed before the bytes are read. Closing finishes writing the PDF,
         ' so reading earlier would capture an incomplete file.
         Document.Close()
-        DocumentBytes = PDFStream.GetBuffer()
+        DocumentBytes = PDFStream.ToArray()
     End Sub
 
 End Class

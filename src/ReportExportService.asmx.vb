@@ -109,6 +109,8 @@ Public Class ReportExportService
                     .FormatOptions = objFormatOptions
                 End With
 
+                ' The export is written only inside Highrise_Report, as the reports are read from there.
+                If Not Services.IsUnderFolder(Server.MapPath("Highrise_Report"), strSaveToLocation) Then Throw New Exception("Save location is outside Highrise_Report.")
                 objExportFile.DiskFileName = strSaveToLocation
                 objLogger.WriteToFile("Before Export" & strLetterFormatTemplate)
                 objReportDocument.Export()
@@ -129,6 +131,11 @@ Public Class ReportExportService
                 strOutput = "Incorrect/Unsupported Report Format Found."
             Else
                 strOutput = ex.Message
+            End If
+        Finally
+            If objReportDocument IsNot Nothing Then
+                objReportDocument.Close()
+                objReportDocument.Dispose()
             End If
         End Try
 
@@ -182,6 +189,8 @@ Public Class ReportExportService
                     .DestinationOptions = objExportFile
                     .FormatOptions = objFormatOptions
                 End With
+                ' The export is written only inside Highrise_Report, as the reports are read from there.
+                If Not Services.IsUnderFolder(Server.MapPath("Highrise_Report"), strSaveToLocation) Then Throw New Exception("Save location is outside Highrise_Report.")
                 objExportFile.DiskFileName = strSaveToLocation
                 objLogger.WriteToFile("With Service Before Export" & strLetterFormatTemplate)
                 objReportDocument.Export()
@@ -206,6 +215,11 @@ Public Class ReportExportService
             Else
                 objResp.IsSuccess = True
                 objResp.ClientMessage = ex.Message
+            End If
+        Finally
+            If objReportDocument IsNot Nothing Then
+                objReportDocument.Close()
+                objReportDocument.Dispose()
             End If
         End Try
 

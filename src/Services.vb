@@ -55,7 +55,7 @@ Public Class Services
         End If
         Return strreportpath
     End Function
-    Private Shared Function IsUnderFolder(ByVal basePath As String, ByVal candidate As String) As Boolean
+    Friend Shared Function IsUnderFolder(ByVal basePath As String, ByVal candidate As String) As Boolean
         ' The trailing separator stops a sibling such as "Highrise_ReportX" from matching
         ' "Highrise_Report".
         Dim root As String = Path.GetFullPath(basePath).TrimEnd(Path.DirectorySeparatorChar, Path.AltDirectorySeparatorChar) & Path.DirectorySeparatorChar

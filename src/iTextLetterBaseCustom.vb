@@ -212,7 +212,7 @@ Public Class ITextLetterBaseCustom
     End Sub
 
     Public Overrides Sub OnStartPage(writer As PdfWriter, document As Document)
-        MyBase.OnEndPage(writer, document)
+        MyBase.OnStartPage(writer, document)
     End Sub
 
     ''' <summary>
@@ -248,7 +248,7 @@ Public Class ITextLetterBaseCustom
         Dim cell As New PdfPCell(New Phrase(New Chunk(objxmlCell.CellPrefix + objxmlCell.CellText, FontFactory.GetFont(Font, objxmlCell.FontSize, objxmlCell.FontWeight, New BaseColor(System.Drawing.ColorTranslator.FromHtml(objxmlCell.Colour))))))
         cell.BackgroundColor = New BaseColor(System.Drawing.ColorTranslator.FromHtml(objxmlCell.BgColour))
         cell.HorizontalAlignment = objxmlCell.HorizontalAlignment
-        cell.VerticalAlignment = iTextSharp.text.Element.ALIGN_CENTER
+        cell.VerticalAlignment = iTextSharp.text.Element.ALIGN_MIDDLE
         ' Colspan counts the table columns the cell occupies, and a row is complete once the spans
         ' add up to the column count. For example, in a 4-column table, cells with spans 2, 1 and
         ' 1 fill one row.

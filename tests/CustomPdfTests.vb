@@ -14,12 +14,14 @@ Public Class CustomPdfTests
             "<cell " & A & "DataType=""Table"" CellText="""" CellPrefix="""" FromSql=""N"" SubTableIdId=""Lines""/>" &
             "<cell " & A & "DataType=""Table"" CellText="""" CellPrefix="""" FromSql=""N"" SubTableIdId=""Summary""/>" &
             "</Table><Elements>" &
-            "<Lines ColumnWidths=""2,1,2"" dsTable=""2"" Loop=""Y"" ShowSum=""1"">" &
+            "<Lines ColumnWidths=""2,1,2,1"" dsTable=""2"" Loop=""Y"" ShowSum=""1"">" &
             "<cell " & A & "DataType=""Text"" FromSql=""Y"" CellText=""Item"" CellPrefix="""" SubTableId="""" ShowSum=""0""/>" &
             "<cell " & A & "DataType=""Text"" FromSql=""Y"" CellText=""Qty"" CellPrefix=""x"" SubTableId="""" ShowSum=""1""/>" &
             "<cell " & A & "DataType=""Table"" FromSql=""N"" CellText="""" CellPrefix="""" SubTableId=""Notes"" ShowSum=""0""/>" &
+            "<cell " & A & "DataType=""Text"" FromSql=""N"" CellText=""each"" CellPrefix="""" SubTableId="""" ShowSum=""0""/>" &
             "</Lines>" &
-            "<Notes ColumnWidths=""1""><cell " & A & "DataType=""Text"" FromSql=""Y"" CellText=""Note"" CellPrefix=""Note: ""/></Notes>" &
+            "<Notes ColumnWidths=""1""><cell " & A & "DataType=""Text"" FromSql=""Y"" CellText=""Note"" CellPrefix=""Note: ""/>" &
+            "<cell " & A & "DataType=""Text"" FromSql=""N"" CellText=""checked"" CellPrefix=""""/></Notes>" &
             "<Summary ColumnWidths=""1,1"" dsTable=""1"" Loop=""N"">" &
             "<cell " & A & "FromSql=""Y"" CellText=""Customer"" CellPrefix=""Signed ""/><cell " & A & "FromSql=""N"" CellText=""Thank you"" CellPrefix=""""/>" &
             "</Summary></Elements></Report>")
@@ -38,10 +40,18 @@ Public Class CustomPdfTests
         report.CreateCustomPdfReports(ds, layout, "Report", New CustomReportProperties With {.strColumnWidthsarray = {"1"}, .DSTable = 1, .Font = "Helvetica"})
         Dim text As String = PdfReportTests.PdfText(report.DocumentBytes)
         Dim at As Integer = 0
-        For Each s As String In {"(Customer: Acme)", "(Invoice)", "(Cement)", "(x4)", "(Note: dry)", "(Sand)", "(x6)", "(Note: wet)", "(10)", "(Signed Acme)", "(Thank you)"}
+        For Each s As String In {"(Customer: Acme)", "(Invoice)", "(Cement)", "(x4)", "(Note: dry)", "(checked)", "(each)", "(Sand)", "(x6)", "(Note: wet)", "(checked)", "(each)", "(10)", "(Signed Acme)", "(Thank you)"}
             at = text.IndexOf(s, at, StringComparison.Ordinal)
             Assert.True(at >= 0, s & " missing or out of order")
         Next
         Assert.DoesNotContain("(x10)", text)
+
+        ' With no lines, the total of Qty is an empty cell.
+        lines.Rows.Clear()
+        report = New CustomPDFDevelopment(10, 10, 10, 10, "A4", "Invoice", 0, "Helvetica", 2)
+        report.CreateCustomPdfReports(ds, layout, "Report", New CustomReportProperties With {.strColumnWidthsarray = {"1"}, .DSTable = 1, .Font = "Helvetica"})
+        text = PdfReportTests.PdfText(report.DocumentBytes)
+        Assert.Contains("(Thank you)", text)
+        Assert.DoesNotContain("(Cement)", text)
     End Sub
 End Class

@@ -1,18 +1,23 @@
 Imports Xunit
 
 Public Class EncryptionTests
+    Private Shared Function KeyConfig(ByVal key As String) As String
+        Return "<configuration><appSettings><add key=""QueryStringEncryptionKey"" value=""" & key & """/></appSettings></configuration>"
+    End Function
+
     <Fact>
-    Public Sub QueryStringEncryptionRoundTripsWithUrlSafeText()
-        Dim cipher As New EncryptDecryptQueryString
+    Public Sub QueryStringEncryptionRoundTripsWithUrlSafeTextUnderTheKeyOfWebConfig()
+        Dim site As HostedCalls = HostedCalls.Create(KeyConfig("ChangeMe"))
         Dim plain As String = "ReportId=42&Name=Ann Lee/+?"
-        Dim encrypted As String = cipher.Encrypt(plain)
+        Dim encrypted As String = site.Encrypt(plain)
         Assert.NotEqual(plain, encrypted)
         Assert.DoesNotContain("/", encrypted)
         Assert.DoesNotContain("+", encrypted)
         Assert.DoesNotContain("=", encrypted)
-        Assert.Equal(plain, New EncryptDecryptQueryString().Decrypt(encrypted))
-        ' Text that is not a cipher gives the error's message, not an exception.
-        Assert.NotEqual("", cipher.Decrypt("not a cipher"))
+        Assert.Equal(plain, site.Decrypt(encrypted))
+        Assert.NotEqual(encrypted, HostedCalls.Create(KeyConfig("Other123")).Encrypt(plain))
+        ' Text that is not a cipher fails instead of giving a value.
+        Assert.ThrowsAny(Of Exception)(Function() site.Decrypt("not a cipher"))
     End Sub
 
     <Fact>

@@ -57,6 +57,22 @@ Public Class HostedCalls
     Public Function RecycleFiles(ByVal ModuleId As Integer, ByVal FolderType As String) As Boolean
         Return AppPool.RecycleFiles(ModuleId, FolderType)
     End Function
+
+    Public Function Encrypt(ByVal plain As String) As String
+        Return New EncryptDecryptQueryString().Encrypt(plain)
+    End Function
+
+    Public Function Decrypt(ByVal cipher As String) As String
+        Return New EncryptDecryptQueryString().Decrypt(cipher)
+    End Function
+
+    ''' <summary>
+    ''' Logs "line 0" to "line (count - 1)" from as many threads as the pool gives, each through a
+    ''' Logger of its own, as the web methods do.
+    ''' </summary>
+    Public Sub LogFromThreads(ByVal count As Integer)
+        Threading.Tasks.Parallel.For(0, count, Sub(i) Call New Logger().WriteToFile("line " & i))
+    End Sub
 End Class
 
 Public Class HostTests
@@ -150,6 +166,15 @@ Public Class HostTests
                       "text/css stylesheet http://127.0.0.1/Highrise/Resources/Style/Stylesheet/CSS/style.css"}, Host.StylesheetLinks())
         Dim dev As HostedCalls = HostedCalls.Create("<configuration><appSettings><add key=""Dev"" value=""True""/></appSettings></configuration>")
         Assert.StartsWith("text/css stylesheet http://devhost.example:85/Highrise/", dev.StylesheetLinks()(0))
+    End Sub
+
+    <Fact>
+    Public Sub LoggerKeepsEveryLineOfThreadsThatLogAtOnce()
+        Dim site As HostedCalls = HostedCalls.Create(Nothing)
+        site.LogFromThreads(200)
+        Dim log As String() = File.ReadAllLines(Path.Combine(site.Root(), "HighriseReportingService", String.Format("{0:yyyy-MM-dd}", DateTime.Now) & " ReportingService.log"))
+        Assert.Equal(200, log.Length)
+        Assert.Equal(200, log.Select(Function(l) l.Substring(l.IndexOf(" __ "))).Distinct().Count())
     End Sub
 
     <Fact>

@@ -63,15 +63,18 @@ Public Class PdfReportTests
         Return ds
     End Function
 
-    Private Shared Function Browse(ByVal ReportType As String) As String
+    Private Shared Function Browse(ByVal ReportType As String, Optional ByVal ds As DataSet = Nothing) As Byte()
         Dim report As New PDFDevelopment(10, 10, "A4", "Sales Register", 0, "Helvetica", 12, 1, 8, 0, 1)
-        report.HighrisePDFReports_Browsing(SalesData(), Layout(ReportType), 2, {"3", "1"}, {"Company", "Period"}, "Report", "")
-        Return PdfText(report.DocumentBytes)
+        report.HighrisePDFReports_Browsing(If(ds, SalesData()), Layout(ReportType), 2, {"3", "1"}, {"Company", "Period"}, "Report", "")
+        Return report.DocumentBytes
     End Function
 
     <Fact>
     Public Sub GroupedReportHasHeaderHeadingsGroupsSubtotalsAndGrandTotal()
-        Dim text As String = Browse("Grouping")
+        Dim bytes As Byte() = Browse("Grouping")
+        ' Nothing follows the PDF's end marker.
+        Assert.EndsWith("%%EOF", Encoding.ASCII.GetString(bytes).TrimEnd())
+        Dim text As String = PdfText(bytes)
         For Each s As String In {"(Sales Register)", "(Company: Acme Builders)", "(Period: April 2026)", "(Sales by city)", "(Item)", "(Amount)", "(Page 1)"}
             Assert.Contains(s, text)
         Next
@@ -87,8 +90,18 @@ Public Class PdfReportTests
     End Sub
 
     <Fact>
+    Public Sub GroupedReportOfNoRowsHasOnlyItsHeadings()
+        Dim ds As DataSet = SalesData()
+        ds.Tables(2).Rows.Clear()
+        Dim text As String = PdfText(Browse("Grouping", ds))
+        Assert.Contains("(Sales by city)", text)
+        Assert.Contains("(Grand Total)", text)
+        Assert.DoesNotContain("(Region", text)
+    End Sub
+
+    <Fact>
     Public Sub NormalReportListsEveryRowWithoutSubtotals()
-        Dim text As String = Browse("Normal")
+        Dim text As String = PdfText(Browse("Normal"))
         For Each s As String In {"(Cement)", "(Steel)", "(Sand)", "(Brick)", "(Grand Total)", "(130)"}
             Assert.Contains(s, text)
         Next

@@ -110,11 +110,11 @@ Public Class ServiceTests
     End Sub
 
     ''' <summary>
-    ''' Exports a report of module 990 to a new temporary file; returns the result element and
-    ''' the text of the PDF written there, or Nothing when none was written.
+    ''' Exports a report of module 990 to a new file in its folder, or in the given one; returns
+    ''' the result element and the text of the PDF written there, or Nothing when none was written.
     ''' </summary>
-    Private Function Export(ByVal method As String, ByVal report As String, ByVal guid As Integer, ByRef pdfText As String) As XmlElement
-        Dim target As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName() & ".pdf")
+    Private Function Export(ByVal method As String, ByVal report As String, ByVal guid As Integer, ByRef pdfText As String, Optional ByVal folder As String = Nothing) As XmlElement
+        Dim target As String = Path.Combine(If(folder, Path.GetDirectoryName(_Reports)), Path.GetRandomFileName() & ".pdf")
         Dim result As XmlElement = _Host.Call_(method, "<strSaveToLocation>" & target & "</strSaveToLocation><strReportFileName>" & report &
             "</strReportFileName><Sel_Formula>{Sales.Region} = 'North'</Sel_Formula><strLetterFormatTemplate></strLetterFormatTemplate><intGUID>" & guid &
             "</intGUID><intModuleID>" & ModuleId & "</intModuleID>")
@@ -161,6 +161,8 @@ Public Class ServiceTests
         Assert.Equal("Report file not found.", Export("ExportReportToPDF", "Missing.rpt", 7, text).InnerText)
         Assert.Null(text)
         Assert.Equal("Report file not found.", Export("ExportReportToPDF", "..\..\..\Outside.rpt", 7, text).InnerText)
+        Assert.Equal("Save location is outside Highrise_Report.", Export("ExportReportToPDF", "Sales.rpt", 7, text, Path.GetTempPath()).InnerText)
+        Assert.Null(text)
 
         Dim logLength As Long = New FileInfo(_Host.LogFile()).Length
         Assert.Equal("Recycle", Export("ExportReportToPDF", "Empty.rpt", 7, text).InnerText)
@@ -181,6 +183,10 @@ Public Class ServiceTests
         result = Export("ExportReportToPDFWithService", "Missing.rpt", 7, text)
         Assert.Equal("true", result("IsSuccess").InnerText)
         Assert.Equal("Report file not found.", result("ClientMessage").InnerText)
+
+        result = Export("ExportReportToPDFWithService", "Sales.rpt", 7, text, _Host.SiteRoot)
+        Assert.Equal("Save location is outside Highrise_Report.", result("ClientMessage").InnerText)
+        Assert.Null(text)
 
         result = Export("ExportReportToPDFWithService", "Empty.rpt", 7, text)
         Assert.Equal("false", result("IsSuccess").InnerText)

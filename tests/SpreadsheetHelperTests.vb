@@ -48,7 +48,7 @@ Public Class SpreadsheetHelperTests
         For Each col As DataColumn In table.Columns
             CustomSpreadsheetService.ApplyRowTextCell(sheet, row, col.ColumnName, col.Ordinal + 1, 1, col.Ordinal + 1, 1, False)
         Next
-        Assert.Equal("1234.5", sheet.Cells("B1").Value)
+        Assert.Equal(Of Object)(1234.5, sheet.Cells("B1").Value)
         Assert.Equal("0.00", sheet.Cells("B1").Style.Numberformat.Format)
         Assert.Equal(ExcelHorizontalAlignment.Right, sheet.Cells("A1").Style.HorizontalAlignment)
         Assert.Equal(New DateTime(2026, 5, 6), sheet.Cells("C1").Value)

@@ -9,6 +9,7 @@ Imports iTextSharp.text.pdf
 
 Namespace CrystalDecisions.CrystalReports.Engine
     Public Class ReportDocument
+        Implements IDisposable
         Private _FileName As String
         Public Property RecordSelectionFormula As String = ""
         Public ReadOnly Property Database As New Database
@@ -40,6 +41,15 @@ Namespace CrystalDecisions.CrystalReports.Engine
         End Sub
 
         Public Sub Refresh()
+        End Sub
+
+        Public Sub Close()
+            _FileName = Nothing
+            Database.Tables.Clear()
+        End Sub
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+            Close()
         End Sub
     End Class
 
