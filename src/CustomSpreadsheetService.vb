@@ -203,7 +203,6 @@ Public Class CustomSpreadsheetService
 
         Dim cellValue As String
         Dim val As Double = 0
-        Dim enUS As New System.Globalization.CultureInfo("en-US")
 
         Dim columnLetter_Start = ExcelColumnFromNumber(_StartColIndex)
         Dim columnLetter_End = ExcelColumnFromNumber(_EndColIndex)
