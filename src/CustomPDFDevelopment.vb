@@ -4,7 +4,6 @@ Imports iTextSharp.text
 Imports iTextSharp.text.pdf
 Imports System.Xml
 Imports System.Data
-Imports test
 Imports System.Drawing.Color
 Imports System.Drawing
 
@@ -32,13 +31,13 @@ Public Class CustomPDFDevelopment
         Dim actnodes As XmlNodeList
 
 
-        Dim columnCount As Integer = Convert.ToInt32(objReportProp.strColumnWidthsarray.Count)
+        Dim columnCount As Integer = objReportProp.strColumnWidthsarray.Count
         Dim table As PdfPTable = New PdfPTable(columnCount)
         ' Each ColumnWidths entry must parse as an integer, or Int32.Parse throws. The number of
         ' entries fixes the column count.
         Dim arrColMaxWidth As Integer() = Array.ConvertAll(objReportProp.strColumnWidthsarray, Function(s As String) Int32.Parse(s))
         table.HorizontalAlignment = Element.ALIGN_LEFT
-        table.TotalWidth = (arrColMaxWidth.Sum())
+        table.TotalWidth = arrColMaxWidth.Sum()
         table.WidthPercentage = 100
         ' SetWidths takes relative widths. Because WidthPercentage is 100, widths "1,2,1" give
         ' 25%, 50% and 25% of the page width.
@@ -70,7 +69,7 @@ Public Class CustomPDFDevelopment
             ' Padding must hold four comma-separated integers in the order left, right, top,
             ' bottom, for example "2,2,4,4". Fewer than four parts throws
             ' IndexOutOfRangeException.
-            Dim strPadding() As String = (CType(actnode.Attributes("Padding").Value.ToString(), String).Split(","))
+            Dim strPadding() As String = actnode.Attributes("Padding").Value.Split(",")
             ' The main table reads the attribute SubTableIdId, while cells inside AddTable read
             ' SubTableId.
             xmlcell.SubTableIdId = actnode.Attributes("SubTableIdId").Value
@@ -94,7 +93,7 @@ Public Class CustomPDFDevelopment
     End Sub
 
     Private Function AddMainTableCell(ByVal objxmlCell As xmlCell, ByVal XMLFilePath As String, ByVal ds As DataSet, ByVal Font As String, ByVal dstable As Integer, ByVal XMLRootNode As String) As PdfPCell
-        Dim PdfPTable_A As New PdfPCell
+        Dim tableCell As New PdfPCell
         ' A DataType other than "Text" or "Table" yields an empty default cell.
         Select Case objxmlCell.DataType
             Case "Text"
@@ -106,19 +105,19 @@ Public Class CustomPDFDevelopment
                 End If
                 Return CellDataCustomized(objxmlCell, Font)
             Case "Table"
-                PdfPTable_A = New PdfPCell(AddTable(XMLFilePath, objxmlCell.SubTableIdId, ds, Font, XMLRootNode))
+                tableCell = New PdfPCell(AddTable(XMLFilePath, objxmlCell.SubTableIdId, ds, Font, XMLRootNode))
                 ' BgColour goes through ColorTranslator.FromHtml, so it accepts "#RRGGBB" or a
                 ' named colour.
-                PdfPTable_A.BackgroundColor = New BaseColor(System.Drawing.ColorTranslator.FromHtml(objxmlCell.BgColour))
-                PdfPTable_A.HorizontalAlignment = objxmlCell.HorizontalAlignment
-                PdfPTable_A.Colspan = objxmlCell.ColSpan
-                PdfPTable_A.Rowspan = objxmlCell.RowSpan
-                PdfPTable_A.PaddingLeft = objxmlCell.clsroundpadding.Left
-                PdfPTable_A.PaddingRight = objxmlCell.clsroundpadding.Right
-                PdfPTable_A.PaddingTop = objxmlCell.clsroundpadding.Top
-                PdfPTable_A.PaddingBottom = objxmlCell.clsroundpadding.Bottom
+                tableCell.BackgroundColor = New BaseColor(System.Drawing.ColorTranslator.FromHtml(objxmlCell.BgColour))
+                tableCell.HorizontalAlignment = objxmlCell.HorizontalAlignment
+                tableCell.Colspan = objxmlCell.ColSpan
+                tableCell.Rowspan = objxmlCell.RowSpan
+                tableCell.PaddingLeft = objxmlCell.clsroundpadding.Left
+                tableCell.PaddingRight = objxmlCell.clsroundpadding.Right
+                tableCell.PaddingTop = objxmlCell.clsroundpadding.Top
+                tableCell.PaddingBottom = objxmlCell.clsroundpadding.Bottom
         End Select
-        Return PdfPTable_A
+        Return tableCell
     End Function
     ''' <summary>
     ''' Builds the nested table for one data row. It is called once per row of the enclosing loop,
@@ -133,16 +132,16 @@ Public Class CustomPDFDevelopment
         xml_doc.Load(XMLFilePath)
         ' "//" & TableID matches the first element with that name anywhere in the layout, so table
         ' element names must be unique in the file.
-        Dim mainTable = TryCast(xml_doc.SelectSingleNode("//" & TableID & ""), XmlElement)
+        Dim mainTable = TryCast(xml_doc.SelectSingleNode("//" & TableID), XmlElement)
         If mainTable IsNot Nothing Then
-            objReportProp.strColumnWidthsarray = (mainTable.GetAttribute("ColumnWidths").ToString.Split(","))
+            objReportProp.strColumnWidthsarray = mainTable.GetAttribute("ColumnWidths").Split(",")
         End If
 
         Dim table As PdfPTable = New PdfPTable(objReportProp.strColumnWidthsarray.Count)
 
         Dim arrColMaxWidth As Integer() = Array.ConvertAll(objReportProp.strColumnWidthsarray, Function(s As String) Int32.Parse(s))
 
-        table.TotalWidth = (arrColMaxWidth.Sum())
+        table.TotalWidth = arrColMaxWidth.Sum()
         table.WidthPercentage = 100
         table.SetWidths(arrColMaxWidth)
 
@@ -161,7 +160,7 @@ Public Class CustomPDFDevelopment
             xmlcell.FromSql = actnode.Attributes("FromSql").Value
             xmlcell.DataType = actnode.Attributes("DataType").Value
             xmlcell.CellPrefix = actnode.Attributes("CellPrefix").Value
-            Dim strPadding() As String = CType(actnode.Attributes("Padding").Value.ToString(), String).Split(",")
+            Dim strPadding() As String = actnode.Attributes("Padding").Value.Split(",")
             clsroundpadding.Left = Convert.ToInt32(strPadding(0))
             clsroundpadding.Right = Convert.ToInt32(strPadding(1))
             clsroundpadding.Top = Convert.ToInt32(strPadding(2))
@@ -193,9 +192,9 @@ Public Class CustomPDFDevelopment
 
         Dim xml_doc As XmlDocument = New XmlDocument
         xml_doc.Load(XMLFilePath)
-        Dim mainTable = TryCast(xml_doc.SelectSingleNode("//" & Id & ""), XmlElement)
+        Dim mainTable = TryCast(xml_doc.SelectSingleNode("//" & Id), XmlElement)
         If mainTable IsNot Nothing Then
-            objReportProp.strColumnWidthsarray = (mainTable.GetAttribute("ColumnWidths").ToString.Split(","))
+            objReportProp.strColumnWidthsarray = mainTable.GetAttribute("ColumnWidths").Split(",")
             ' dsTable must be an integer index into ds.Tables. A non-numeric value throws
             ' FormatException.
             objReportProp.DSTable = Convert.ToInt32(mainTable.GetAttribute("dsTable"))
@@ -205,10 +204,9 @@ Public Class CustomPDFDevelopment
 
         Dim table As PdfPTable = New PdfPTable(objReportProp.strColumnWidthsarray.Count)
         Dim arrColMaxWidth As Integer() = Array.ConvertAll(objReportProp.strColumnWidthsarray, Function(s As String) Int32.Parse(s))
-        table.TotalWidth = (arrColMaxWidth.Sum())
+        table.TotalWidth = arrColMaxWidth.Sum()
         table.WidthPercentage = 100
         table.SetWidths(arrColMaxWidth)
-        Dim m As Integer = 0
         actnodes = xml_doc.DocumentElement.SelectNodes("/" & XMLRootNode & "/Elements/" & Id & "/cell")
         ' Loop "Y" repeats the cells for every row of dt. Loop "N" renders the cells once, taking
         ' values from the first row. Any other value leaves the table without cells.
@@ -231,7 +229,7 @@ Public Class CustomPDFDevelopment
                         xmlcell.FromSql = actnode.Attributes("FromSql").Value
                         xmlcell.DataType = actnode.Attributes("DataType").Value
                         xmlcell.CellPrefix = actnode.Attributes("CellPrefix").Value
-                        Dim strPadding() As String = (CType(actnode.Attributes("Padding").Value.ToString(), String).Split(","))
+                        Dim strPadding() As String = actnode.Attributes("Padding").Value.Split(",")
                         xmlcell.SubTableIdId = actnode.Attributes("SubTableId").Value
                         clsroundpadding.Left = Convert.ToInt32(strPadding(0))
                         clsroundpadding.Right = Convert.ToInt32(strPadding(1))
@@ -248,20 +246,20 @@ Public Class CustomPDFDevelopment
                                 End If
                                 table.AddCell(CellDataCustomized(xmlcell, Font))
                             Case "Table"
-                                Dim PdfPTable_A As New PdfPCell
-                                PdfPTable_A.AddElement((AddSubTable(XMLFilePath, XMLRootNode, rowitem, xmlcell.SubTableIdId, Font)))
-                                PdfPTable_A.BackgroundColor = New BaseColor(System.Drawing.ColorTranslator.FromHtml(xmlcell.BgColour))
-                                PdfPTable_A.HorizontalAlignment = xmlcell.HorizontalAlignment
-                                PdfPTable_A.Colspan = xmlcell.ColSpan
-                                PdfPTable_A.Rowspan = xmlcell.RowSpan
-                                PdfPTable_A.PaddingLeft = xmlcell.clsroundpadding.Left
-                                PdfPTable_A.PaddingRight = xmlcell.clsroundpadding.Right
-                                PdfPTable_A.PaddingTop = xmlcell.clsroundpadding.Top
-                                PdfPTable_A.PaddingBottom = xmlcell.clsroundpadding.Bottom
+                                Dim tableCell As New PdfPCell
+                                tableCell.AddElement(AddSubTable(XMLFilePath, XMLRootNode, rowitem, xmlcell.SubTableIdId, Font))
+                                tableCell.BackgroundColor = New BaseColor(System.Drawing.ColorTranslator.FromHtml(xmlcell.BgColour))
+                                tableCell.HorizontalAlignment = xmlcell.HorizontalAlignment
+                                tableCell.Colspan = xmlcell.ColSpan
+                                tableCell.Rowspan = xmlcell.RowSpan
+                                tableCell.PaddingLeft = xmlcell.clsroundpadding.Left
+                                tableCell.PaddingRight = xmlcell.clsroundpadding.Right
+                                tableCell.PaddingTop = xmlcell.clsroundpadding.Top
+                                tableCell.PaddingBottom = xmlcell.clsroundpadding.Bottom
                                 ' Only a Border of exactly 0 removes the border. Any other value
                                 ' keeps the cell's default border.
-                                If xmlcell.Border = 0 Then PdfPTable_A.Border = iTextSharp.text.Rectangle.NO_BORDER
-                                table.AddCell(PdfPTable_A)
+                                If xmlcell.Border = 0 Then tableCell.Border = iTextSharp.text.Rectangle.NO_BORDER
+                                table.AddCell(tableCell)
                         End Select
 
                     Next
@@ -286,7 +284,7 @@ Public Class CustomPDFDevelopment
                         xmlcell.DataType = actnode.Attributes("DataType").Value
                         xmlcell.CellPrefix = actnode.Attributes("CellPrefix").Value
                         xmlcell.CellText = actnode.Attributes("CellText").Value
-                        Dim strPadding() As String = (CType(actnode.Attributes("Padding").Value.ToString(), String).Split(","))
+                        Dim strPadding() As String = actnode.Attributes("Padding").Value.Split(",")
                         clsroundpadding.Left = Convert.ToInt32(strPadding(0))
                         clsroundpadding.Right = Convert.ToInt32(strPadding(1))
                         ' The totals row gets 2 more points of top and bottom padding than the
@@ -335,7 +333,7 @@ Public Class CustomPDFDevelopment
                         xmlcell.CellText = actnode.Attributes("CellText").Value
                     End If
                     xmlcell.CellPrefix = actnode.Attributes("CellPrefix").Value
-                    Dim strPadding() As String = (CType(actnode.Attributes("Padding").Value.ToString(), String).Split(","))
+                    Dim strPadding() As String = actnode.Attributes("Padding").Value.Split(",")
                     clsroundpadding.Left = Convert.ToInt32(strPadding(0))
                     clsroundpadding.Right = Convert.ToInt32(strPadding(1))
                     clsroundpadding.Top = Convert.ToInt32(strPadding(2))
@@ -368,7 +366,7 @@ Public Class CustomPDFDevelopment
             objReportProp.BottomMargin = Convert.ToInt32(DocumentElem.GetAttribute("BottomMargin"))
             objReportProp.PageSize = DocumentElem.GetAttribute("PageSize")
             objReportProp.Font = DocumentElem.GetAttribute("Font")
-            objReportProp.strColumnWidthsarray = (MainTable.GetAttribute("ColumnWidths").ToString.Split(","))
+            objReportProp.strColumnWidthsarray = MainTable.GetAttribute("ColumnWidths").Split(",")
             ' dsTable is assigned as a string. A non-numeric value throws when converted to the
             ' integer index.
             objReportProp.DSTable = (MainTable.GetAttribute("dsTable"))
