@@ -15,10 +15,10 @@ Imports System.Collections
 ''' </summary>
 Public Class CustomSpreadsheetService
 
-    Private Class CustpmExportExcelResponse
+    Private Class CustomExportExcelResponse
         Public Property IsSuccess As Boolean
         Public Property ClientMessage As String
-        Public Property FileNmae As String
+        Public Property FileName As String
     End Class
 
 
@@ -128,22 +128,22 @@ Public Class CustomSpreadsheetService
         'Apply FontWeight property
         If ApplyFontWeight Then
             ' Codes follow FontWeightIndex. Code 5 sets both bold and italic.
-            If _FontWeight = 1 Then
+            If _FontWeight = FontWeightIndex.BoldFontWeight Then
                 worksheet.Cells(cellRangeName).Style.Font.Bold = True
-            ElseIf _FontWeight = 2 Then
+            ElseIf _FontWeight = FontWeightIndex.ItalicFontWeight Then
                 worksheet.Cells(cellRangeName).Style.Font.Italic = True
-            ElseIf _FontWeight = 3 Then
+            ElseIf _FontWeight = FontWeightIndex.StrikeFontWeight Then
                 worksheet.Cells(cellRangeName).Style.Font.Strike = True
-            ElseIf _FontWeight = 4 Then
+            ElseIf _FontWeight = FontWeightIndex.UnderLineFontWeight Then
                 worksheet.Cells(cellRangeName).Style.Font.UnderLine = True
-            ElseIf _FontWeight = 5 Then
+            ElseIf _FontWeight = FontWeightIndex.BoldewithItalicFontWeight Then
                 worksheet.Cells(cellRangeName).Style.Font.Bold = True
                 worksheet.Cells(cellRangeName).Style.Font.Italic = True
             End If
         End If
 
         If ApplyBorder Then
-            If _BorderStyle = 1 Then
+            If _BorderStyle = BorderStyleIndex.ThinBorderStyle Then
                 worksheet.Cells(cellRangeName).Style.Border.Bottom.Style = ExcelBorderStyle.Thin
                 worksheet.Cells(cellRangeName).Style.Border.Top.Style = ExcelBorderStyle.Thin
                 worksheet.Cells(cellRangeName).Style.Border.Left.Style = ExcelBorderStyle.Thin
@@ -253,15 +253,15 @@ Public Class CustomSpreadsheetService
 
         'Apply FontWeight property
         If ApplyFontWeight Then
-            If _FontWeight = 1 Then
+            If _FontWeight = FontWeightIndex.BoldFontWeight Then
                 worksheet.Cells(cellRangeName).Style.Font.Bold = True
-            ElseIf _FontWeight = 2 Then
+            ElseIf _FontWeight = FontWeightIndex.ItalicFontWeight Then
                 worksheet.Cells(cellRangeName).Style.Font.Italic = True
-            ElseIf _FontWeight = 3 Then
+            ElseIf _FontWeight = FontWeightIndex.StrikeFontWeight Then
                 worksheet.Cells(cellRangeName).Style.Font.Strike = True
-            ElseIf _FontWeight = 4 Then
+            ElseIf _FontWeight = FontWeightIndex.UnderLineFontWeight Then
                 worksheet.Cells(cellRangeName).Style.Font.UnderLine = True
-            ElseIf _FontWeight = 5 Then
+            ElseIf _FontWeight = FontWeightIndex.BoldewithItalicFontWeight Then
                 worksheet.Cells(cellRangeName).Style.Font.Bold = True
                 worksheet.Cells(cellRangeName).Style.Font.Italic = True
             End If
@@ -269,7 +269,7 @@ Public Class CustomSpreadsheetService
 
         'ApplyBorder
         If ApplyBorder Then
-            If _BorderStyle = 1 Then
+            If _BorderStyle = BorderStyleIndex.ThinBorderStyle Then
                 worksheet.Cells(cellRangeName).Style.Border.Bottom.Style = ExcelBorderStyle.Thin
                 worksheet.Cells(cellRangeName).Style.Border.Top.Style = ExcelBorderStyle.Thin
                 worksheet.Cells(cellRangeName).Style.Border.Left.Style = ExcelBorderStyle.Thin
@@ -315,8 +315,8 @@ Public Class CustomSpreadsheetService
         While temp > 0
             ' Subtracting 1 first maps 1–26 onto 0–25, which is 'A'–'Z' (65–90).
             Dim modulo As Decimal = (temp - 1) Mod 26
-            Dim columnLeter As Char = ChrW(CInt(modulo + 65))
-            columnString = columnLeter & columnString
+            Dim columnLetter As Char = ChrW(CInt(modulo + 65))
+            columnString = columnLetter & columnString
             ' temp − (modulo + 1) is always a multiple of 26, so the division is exact. For 28:
             ' (28 − 2) / 26 = 1.
             temp = (temp - (modulo + 1)) / 26
@@ -333,40 +333,38 @@ Public Class CustomSpreadsheetService
     Public Shared Sub ApplyDataCellFormat(ByVal worksheet As ExcelWorksheet, ByVal ExcelRang As String, Optional ApplyDateFormat As Boolean = False, Optional ByVal _DateFormatCode As String = "dd/MMM/yyyy", Optional ApplyNumberFormat As Boolean = False, Optional ByVal _NumberFormatId As Integer = 0,
                                                Optional ApplyTextFormat As Boolean = False, Optional ByVal _TextFormatId As Integer = 0)
 
-        Dim StartIndexFromCustomFormatCode As UInteger = &HA4
-
         If ApplyDateFormat Then
             worksheet.Cells(ExcelRang).Style.Numberformat.Format = _DateFormatCode
         ElseIf ApplyNumberFormat Then
             ' Ids not listed below leave the number format unchanged.
-            If _NumberFormatId = 1 Then
+            If _NumberFormatId = NumberFormatIndex.IntegerNumberFormat Then
                 'Numeric Format 
                 worksheet.Cells(ExcelRang).Style.Numberformat.Format = "0"
-            ElseIf _NumberFormatId = 2 Then
+            ElseIf _NumberFormatId = NumberFormatIndex.IntegerwithoutdisplayingthenumberFormat Then
                 'Integer(without dispalying the number)
                 worksheet.Cells(ExcelRang).Style.Numberformat.Format = "#"
-            ElseIf _NumberFormatId = 3 Then
+            ElseIf _NumberFormatId = NumberFormatIndex.Decimalplace1Format Then
                 '[Numeric] Decimal places 1
                 worksheet.Cells(ExcelRang).Style.Numberformat.Format = "0.0"
-            ElseIf _NumberFormatId = 4 Then
+            ElseIf _NumberFormatId = NumberFormatIndex.Decimalplace2Format Then
                 '[Numeric] Decimal places 2
                 worksheet.Cells(ExcelRang).Style.Numberformat.Format = "0.00"
-            ElseIf _NumberFormatId = 5 Then
+            ElseIf _NumberFormatId = NumberFormatIndex.Decimalplace3Format Then
                 '[Numeric] Decimal places 3
                 worksheet.Cells(ExcelRang).Style.Numberformat.Format = "0.000"
-            ElseIf _NumberFormatId = 6 Then
+            ElseIf _NumberFormatId = NumberFormatIndex.Decimalplace4Format Then
                 '[Numeric] Decimal places 4
                 worksheet.Cells(ExcelRang).Style.Numberformat.Format = "0.0000"
-            ElseIf _NumberFormatId = 7 Then
+            ElseIf _NumberFormatId = NumberFormatIndex.Decimalplace2withseparatorFormat Then
                 'Decimal places 2 with separator
                 worksheet.Cells(ExcelRang).Style.Numberformat.Format = "#,##0.00"
-            ElseIf _NumberFormatId = 8 Then
+            ElseIf _NumberFormatId = NumberFormatIndex.Decimalplace3withseparatorFormat Then
                 'Decimal places 3 with separator
                 worksheet.Cells(ExcelRang).Style.Numberformat.Format = "#,##0.000"
-            ElseIf _NumberFormatId = 9 Then
+            ElseIf _NumberFormatId = NumberFormatIndex.Decimalplace9withseparatorFormat Then
                 'Decimal places 4 with separator
                 worksheet.Cells(ExcelRang).Style.Numberformat.Format = "#,##0.0000"
-            ElseIf _NumberFormatId = 10 Then
+            ElseIf _NumberFormatId = NumberFormatIndex.percentageFormat Then
                 'percentage
                 worksheet.Cells(ExcelRang).Style.Numberformat.Format = "0%"
             End If
@@ -392,15 +390,15 @@ Public Class CustomSpreadsheetService
 
         'Apply FontWeight property
         If ApplyFontWeight Then
-            If _FontWeight = 1 Then
+            If _FontWeight = FontWeightIndex.BoldFontWeight Then
                 worksheet.Cells(ExcelRang).Style.Font.Bold = True
-            ElseIf _FontWeight = 2 Then
+            ElseIf _FontWeight = FontWeightIndex.ItalicFontWeight Then
                 worksheet.Cells(ExcelRang).Style.Font.Italic = True
-            ElseIf _FontWeight = 3 Then
+            ElseIf _FontWeight = FontWeightIndex.StrikeFontWeight Then
                 worksheet.Cells(ExcelRang).Style.Font.Strike = True
-            ElseIf _FontWeight = 4 Then
+            ElseIf _FontWeight = FontWeightIndex.UnderLineFontWeight Then
                 worksheet.Cells(ExcelRang).Style.Font.UnderLine = True
-            ElseIf _FontWeight = 5 Then
+            ElseIf _FontWeight = FontWeightIndex.BoldewithItalicFontWeight Then
                 worksheet.Cells(ExcelRang).Style.Font.Bold = True
                 worksheet.Cells(ExcelRang).Style.Font.Italic = True
             End If
@@ -416,7 +414,7 @@ Public Class CustomSpreadsheetService
                                           Optional ByVal ApplyRowHeight As Boolean = False, Optional ByVal _RowIndex As Integer = 0, Optional ByVal _RowHeight As Integer = 10)
 
         If ApplyBorder Then
-            If _BorderStyle = 1 Then
+            If _BorderStyle = BorderStyleIndex.ThinBorderStyle Then
                 worksheet.Cells(ExcelRang).Style.Border.Bottom.Style = ExcelBorderStyle.Thin
                 worksheet.Cells(ExcelRang).Style.Border.Top.Style = ExcelBorderStyle.Thin
                 worksheet.Cells(ExcelRang).Style.Border.Left.Style = ExcelBorderStyle.Thin
@@ -485,9 +483,6 @@ Public Class CustomSpreadsheetService
             ' rows 1–9 for it.
             AddImage(workSheet, ImageFile, 5, 0, 0, 0, 0, 0, 100)
 
-            Dim mergeRangeHeader As String = "B1:L1"
-
-            Dim rowCount As Integer = 2
             Dim rowNumberStartForDetail As Integer = 10
             Dim i, j As Integer
             ' Every field of every header row gets its own row in column A. For example, 2 rows ×
@@ -495,7 +490,7 @@ Public Class CustomSpreadsheetService
             For i = 0 To ds.Tables(1).Rows.Count - 1
                 For j = 0 To ds.Tables(1).Columns.Count - 1
                     ApplyHeaderTextCell(workSheet, ds.Tables(1).Rows(i).ItemArray(j).ToString(), CellColIndex.A, rowNumberStartForDetail, CellColIndex.A, rowNumberStartForDetail, False, ExcelHorizontalAlignment.Left, ExcelVerticalAlignment.Top,
-                                                  False, 9.5, False, "", True, 1, "Times New Roman", False, 0, False, "white",
+                                                  False, 9.5, False, "", True, FontWeightIndex.BoldFontWeight, "Times New Roman", False, 0, False, "white",
                                                   False, 1, 20, False, 0, 0, False, 0, 10)
 
                     rowNumberStartForDetail = rowNumberStartForDetail + 1
@@ -528,8 +523,8 @@ Public Class CustomSpreadsheetService
             ' The column-name row spans one column per definition row, starting at A. It gets thin
             ' borders and bold text.
             CellRangeName = "A" & rowNumberStartForDetail & ":" & ExcelColumnFromNumber(ds.Tables(3).Rows.Count) & rowNumberStartForDetail
-            ApplyStyleSheetBorder(workSheet, CellRangeName, True, 1, False, "", False, 0, 0, False, ExcelHorizontalAlignment.Left, ExcelVerticalAlignment.Center, False, 0, 0, False, 0, 10)
-            ApplyStyleSheetFontS(workSheet, CellRangeName, False, 0, False, "", True, 1, "Times New Roman")
+            ApplyStyleSheetBorder(workSheet, CellRangeName, True, BorderStyleIndex.ThinBorderStyle, False, "", False, 0, 0, False, ExcelHorizontalAlignment.Left, ExcelVerticalAlignment.Center, False, 0, 0, False, 0, 10)
+            ApplyStyleSheetFontS(workSheet, CellRangeName, False, 0, False, "", True, FontWeightIndex.BoldFontWeight, "Times New Roman")
 
             log.WriteToFile("errorlogs " + ds.Tables(3).Rows.Count.ToString)
             log.WriteToFile("errorlogs " + ds.Tables(2).Rows.Count.ToString)
@@ -555,14 +550,14 @@ Public Class CustomSpreadsheetService
                         ' With Colwidth 0 the column is autofitted. Otherwise it gets that fixed
                         ' width and wrapped text.
                         If Val(ds.Tables(3).Rows(i).Item("Colwidth")) = 0 Then
-                            ApplyStyleSheetBorder(workSheet, columnRangeName, True, 1, False, "", False, (i + 1), Val(ds.Tables(3).Rows(i).Item("Colwidth")), False, ExcelHorizontalAlignment.Left, ExcelVerticalAlignment.Top, True, 0, 0, False, 0, 10)
+                            ApplyStyleSheetBorder(workSheet, columnRangeName, True, BorderStyleIndex.ThinBorderStyle, False, "", False, (i + 1), Val(ds.Tables(3).Rows(i).Item("Colwidth")), False, ExcelHorizontalAlignment.Left, ExcelVerticalAlignment.Top, True, 0, 0, False, 0, 10)
                         Else
-                            ApplyStyleSheetBorder(workSheet, columnRangeName, True, 1, False, "", True, (i + 1), Val(ds.Tables(3).Rows(i).Item("Colwidth")), True, ExcelHorizontalAlignment.Left, ExcelVerticalAlignment.Top, False, 0, 0, False, 0, 10)
+                            ApplyStyleSheetBorder(workSheet, columnRangeName, True, BorderStyleIndex.ThinBorderStyle, False, "", True, (i + 1), Val(ds.Tables(3).Rows(i).Item("Colwidth")), True, ExcelHorizontalAlignment.Left, ExcelVerticalAlignment.Top, False, 0, 0, False, 0, 10)
                         End If
                     Case "datetime"
                         ' DataFormat is used directly as the Excel date format code.
                         ApplyDataCellFormat(workSheet, CellRangeName, True, ds.Tables(3).Rows(i).Item("DataFormat"), False)
-                        ApplyStyleSheetBorder(workSheet, columnRangeName, True, 1, False, "", False, (i + 1), Val(ds.Tables(3).Rows(i).Item("Colwidth")), False, ExcelHorizontalAlignment.Left, ExcelVerticalAlignment.Top, True, 0, 0, False, 0, 10)
+                        ApplyStyleSheetBorder(workSheet, columnRangeName, True, BorderStyleIndex.ThinBorderStyle, False, "", False, (i + 1), Val(ds.Tables(3).Rows(i).Item("Colwidth")), False, ExcelHorizontalAlignment.Left, ExcelVerticalAlignment.Top, True, 0, 0, False, 0, 10)
                     Case "money"
 
 
@@ -571,19 +566,19 @@ Public Class CustomSpreadsheetService
                         ' DataFormat still gets borders and right alignment.
                         Select Case dataFormat
                             Case "0.0"
-                                ApplyDataCellFormat(workSheet, CellRangeName, False, ds.Tables(3).Rows(i).Item("DataFormat"), True, 3)
+                                ApplyDataCellFormat(workSheet, CellRangeName, False, ds.Tables(3).Rows(i).Item("DataFormat"), True, NumberFormatIndex.Decimalplace1Format)
                             Case "0.00"
-                                ApplyDataCellFormat(workSheet, CellRangeName, False, ds.Tables(3).Rows(i).Item("DataFormat"), True, 4)
+                                ApplyDataCellFormat(workSheet, CellRangeName, False, ds.Tables(3).Rows(i).Item("DataFormat"), True, NumberFormatIndex.Decimalplace2Format)
                             Case "0.000"
-                                ApplyDataCellFormat(workSheet, CellRangeName, False, ds.Tables(3).Rows(i).Item("DataFormat"), True, 5)
+                                ApplyDataCellFormat(workSheet, CellRangeName, False, ds.Tables(3).Rows(i).Item("DataFormat"), True, NumberFormatIndex.Decimalplace3Format)
                             Case "0.0000"
-                                ApplyDataCellFormat(workSheet, CellRangeName, False, ds.Tables(3).Rows(i).Item("DataFormat"), True, 6)
+                                ApplyDataCellFormat(workSheet, CellRangeName, False, ds.Tables(3).Rows(i).Item("DataFormat"), True, NumberFormatIndex.Decimalplace4Format)
                         End Select
-                        ApplyStyleSheetBorder(workSheet, columnRangeName, True, 1, False, "", False, (i + 1), Val(ds.Tables(3).Rows(i).Item("Colwidth")), False, ExcelHorizontalAlignment.Right, ExcelVerticalAlignment.Top, True, 0, 0, False, 0, 10)
+                        ApplyStyleSheetBorder(workSheet, columnRangeName, True, BorderStyleIndex.ThinBorderStyle, False, "", False, (i + 1), Val(ds.Tables(3).Rows(i).Item("Colwidth")), False, ExcelHorizontalAlignment.Right, ExcelVerticalAlignment.Top, True, 0, 0, False, 0, 10)
                     ' Integer columns get no number format, only borders, right alignment and
                     ' autofit.
                     Case "integer"
-                        ApplyStyleSheetBorder(workSheet, columnRangeName, True, 1, False, "", False, (i + 1), Val(ds.Tables(3).Rows(i).Item("Colwidth")), False, ExcelHorizontalAlignment.Right, ExcelVerticalAlignment.Top, True, 0, 0, False, 0, 10)
+                        ApplyStyleSheetBorder(workSheet, columnRangeName, True, BorderStyleIndex.ThinBorderStyle, False, "", False, (i + 1), Val(ds.Tables(3).Rows(i).Item("Colwidth")), False, ExcelHorizontalAlignment.Right, ExcelVerticalAlignment.Top, True, 0, 0, False, 0, 10)
 
                 End Select
             Next i
