@@ -16,18 +16,18 @@ Public Class PDFDevelopment
         MyBase.New(leftmargin, rightmargin, PageSize, ReportTitle, PageIndex, Font, HeaderFontSize, HeaderFontWeight, FooterFontSize, FooterFontWeight, Orientation)
 
     End Sub
-    Private Function MainTable(ByVal dt As DataTable, ByVal XMLFilePath As String, ByVal strColumnWidthsarray As String(), Optional ByVal TableHeadingCpount As Integer = 1, Optional ByVal XMLRootNode As String = "") As PdfPTable
+    Private Function MainTable(ByVal dt As DataTable, ByVal XMLFilePath As String, ByVal strColumnWidthsarray As String(), Optional ByVal TableHeadingCount As Integer = 1, Optional ByVal XMLRootNode As String = "") As PdfPTable
         ' Widths are relative, not points. For example, "1","2","1" gives columns of 25%, 50% and
         ' 25% of the page width. Any entry that is not an integer makes Int32.Parse throw
         ' FormatException.
         Dim int_ColumnWidthsarray As Integer() = Array.ConvertAll(Of String, Integer)(strColumnWidthsarray, New Converter(Of String, Integer)(AddressOf Int32.Parse))
         Dim xmlMetaDoc As XmlDocument = New XmlDocument
         xmlMetaDoc.Load(XMLFilePath)
-        ' This one-column table is kept only when TableHeadingCpount is not 1, 2 or 3, and no
+        ' This one-column table is kept only when TableHeadingCount is not 1, 2 or 3, and no
         ' heading cells are added to it. SetWidths below needs as many widths as the table has
         ' columns.
         Dim table As New PdfPTable(1)
-        Select Case TableHeadingCpount
+        Select Case TableHeadingCount
             Case 1
                 ' With an empty XMLRootNode the path becomes "//TableHeadings/...". That matches
                 ' the element at any depth instead of under a named root.
@@ -66,9 +66,9 @@ Public Class PDFDevelopment
                     table.AddCell(CellDataCustomizedHeader(heading_col.Attributes("Heading").Value, "", heading_col.Attributes("HorizontalAlignment").Value, heading_col.Attributes("ColSpan").Value, heading_col.Attributes("BgColour").Value, heading_col.Attributes("FontSize").Value, heading_col.Attributes("FontWeight").Value, heading_col.Attributes("RowSpan").Value, heading_col.Attributes("Colour").Value))
                 Next
         End Select
-        ' Marks the first TableHeadingCpount rows as header rows, so iTextSharp repeats them at
+        ' Marks the first TableHeadingCount rows as header rows, so iTextSharp repeats them at
         ' the top of every page.
-        table.HeaderRows = TableHeadingCpount
+        table.HeaderRows = TableHeadingCount
         table.HorizontalAlignment = Element.ALIGN_LEFT
         table.TotalWidth = int_ColumnWidthsarray.Sum
         ' WidthPercentage decides the rendered width here. The widths passed to SetWidths only set
@@ -139,64 +139,64 @@ Public Class PDFDevelopment
                 End If
                 ' GroupingHeader1 must exist in Grouping mode, otherwise GetAttribute on Nothing
                 ' throws.
-                Dim int_GroupingColumn1 As String = DirectCast(xmlMetaDoc.SelectSingleNode("//GroupingHeader1"), XmlElement).GetAttribute("GroupingColumn")
+                Dim str_GroupingColumn1 As String = DirectCast(xmlMetaDoc.SelectSingleNode("//GroupingHeader1"), XmlElement).GetAttribute("GroupingColumn")
                 ' The GroupingColumn must be an Integer column without nulls, or Field(Of Integer)
                 ' throws. GroupBy keeps the order in which keys first appear, and the first row of
                 ' each group supplies the header values. With no rows in ds.Tables(2) there are no
                 ' groups, and the report holds only its headings.
                 Dim grouping As System.Data.DataTable = ds.Tables(2).Clone()
-                ds.Tables(2).AsEnumerable().GroupBy(Of Integer)(Function(i) i.Field(Of Integer)(int_GroupingColumn1)) _
+                ds.Tables(2).AsEnumerable().GroupBy(Of Integer)(Function(i) i.Field(Of Integer)(str_GroupingColumn1)) _
                     .Select(Function(g) g.First()) _
                     .CopyToDataTable(grouping, LoadOption.OverwriteChanges)
-                For Each exeRow As DataRow In grouping.Rows
+                For Each groupRow1 As DataRow In grouping.Rows
                     For Each header_col As XmlNode In xmlheadergroupingcolumns
                         ' An empty Title gives an empty cell. Otherwise Title names a column in
                         ' the group's first row, and PrefixText is passed alongside its value.
-                        MainTable.AddCell(CellDataCustomized(If(header_col.Attributes("Title").Value = "", "", exeRow(header_col.Attributes("Title").Value)), header_col.Attributes("PrefixText").Value, header_col.Attributes("HorizontalAlignment").Value, header_col.Attributes("ColSpan").Value, header_col.Attributes("BgColour").Value, header_col.Attributes("FontSize").Value, header_col.Attributes("FontWeight").Value, header_col.Attributes("Colour").Value, 1))
+                        MainTable.AddCell(CellDataCustomized(If(header_col.Attributes("Title").Value = "", "", groupRow1(header_col.Attributes("Title").Value)), header_col.Attributes("PrefixText").Value, header_col.Attributes("HorizontalAlignment").Value, header_col.Attributes("ColSpan").Value, header_col.Attributes("BgColour").Value, header_col.Attributes("FontSize").Value, header_col.Attributes("FontWeight").Value, header_col.Attributes("Colour").Value, 1))
                     Next
                     ' Selects every row sharing this group's key. The result is never empty,
-                    ' because exeRow came from these same rows, so CopyToDataTable cannot fail
+                    ' because groupRow1 came from these same rows, so CopyToDataTable cannot fail
                     ' here. The key is compared through its string form, which converts back to
                     ' the same integer.
-                    Dim Product_Level_1 As DataTable = (From product In ds.Tables(2).AsEnumerable() Where product.Field(Of Integer)(int_GroupingColumn1) = exeRow(int_GroupingColumn1).ToString() Select product).CopyToDataTable()
+                    Dim GroupRows_Level_1 As DataTable = (From row In ds.Tables(2).AsEnumerable() Where row.Field(Of Integer)(str_GroupingColumn1) = groupRow1(str_GroupingColumn1).ToString() Select row).CopyToDataTable()
                     If bool_IsGroupingHeader2Present Then
-                        Dim int_GroupingColumn2 As String = DirectCast(xmlMetaDoc.SelectSingleNode("//GroupingHeader2"), XmlElement).GetAttribute("GroupingColumn")
+                        Dim str_GroupingColumn2 As String = DirectCast(xmlMetaDoc.SelectSingleNode("//GroupingHeader2"), XmlElement).GetAttribute("GroupingColumn")
                         ' Groups only within the current level-1 rows, so a level-2 key that
                         ' repeats under different level-1 keys produces separate groups.
-                        Dim grouping2 As System.Data.DataTable = Product_Level_1.AsEnumerable().GroupBy(Of Integer)(Function(i) i.Field(Of Integer)(int_GroupingColumn2)) _
+                        Dim grouping2 As System.Data.DataTable = GroupRows_Level_1.AsEnumerable().GroupBy(Of Integer)(Function(i) i.Field(Of Integer)(str_GroupingColumn2)) _
                             .Select(Function(g) g.First()) _
                             .CopyToDataTable()
-                        For Each exeRow2 As DataRow In grouping2.Rows
+                        For Each groupRow2 As DataRow In grouping2.Rows
                             For Each header_col As XmlNode In xmlheadergroupingcolumns2
-                                MainTable.AddCell(CellDataCustomized(If(header_col.Attributes("Title").Value = "", "", exeRow2(header_col.Attributes("Title").Value)), header_col.Attributes("PrefixText").Value, header_col.Attributes("HorizontalAlignment").Value, header_col.Attributes("ColSpan").Value, header_col.Attributes("BgColour").Value, header_col.Attributes("FontSize").Value, header_col.Attributes("FontWeight").Value, header_col.Attributes("Colour").Value, 1))
+                                MainTable.AddCell(CellDataCustomized(If(header_col.Attributes("Title").Value = "", "", groupRow2(header_col.Attributes("Title").Value)), header_col.Attributes("PrefixText").Value, header_col.Attributes("HorizontalAlignment").Value, header_col.Attributes("ColSpan").Value, header_col.Attributes("BgColour").Value, header_col.Attributes("FontSize").Value, header_col.Attributes("FontWeight").Value, header_col.Attributes("Colour").Value, 1))
                             Next
-                            Dim Product_Level_12 As DataTable = (From product In Product_Level_1.AsEnumerable() Where product.Field(Of Integer)(int_GroupingColumn2) = exeRow2(int_GroupingColumn2).ToString() Select product).CopyToDataTable()
+                            Dim GroupRows_Level_12 As DataTable = (From row In GroupRows_Level_1.AsEnumerable() Where row.Field(Of Integer)(str_GroupingColumn2) = groupRow2(str_GroupingColumn2).ToString() Select row).CopyToDataTable()
                             If bool_IsGroupingHeader3Present Then
-                                Dim int_GroupingColumn3 As String = DirectCast(xmlMetaDoc.SelectSingleNode("//GroupingHeader3"), XmlElement).GetAttribute("GroupingColumn")
-                                Dim grouping3 As System.Data.DataTable = Product_Level_12.AsEnumerable().GroupBy(Of Integer)(Function(i) i.Field(Of Integer)(int_GroupingColumn3)) _
+                                Dim str_GroupingColumn3 As String = DirectCast(xmlMetaDoc.SelectSingleNode("//GroupingHeader3"), XmlElement).GetAttribute("GroupingColumn")
+                                Dim grouping3 As System.Data.DataTable = GroupRows_Level_12.AsEnumerable().GroupBy(Of Integer)(Function(i) i.Field(Of Integer)(str_GroupingColumn3)) _
                                     .Select(Function(g) g.First()) _
                                     .CopyToDataTable()
-                                For Each exeRow3 As DataRow In grouping3.Rows
+                                For Each groupRow3 As DataRow In grouping3.Rows
                                     For Each header_col As XmlNode In xmlheadergroupingcolumns3
-                                        MainTable.AddCell(CellDataCustomized(If(header_col.Attributes("Title").Value = "", "", exeRow3(header_col.Attributes("Title").Value)), header_col.Attributes("PrefixText").Value, header_col.Attributes("HorizontalAlignment").Value, header_col.Attributes("ColSpan").Value, header_col.Attributes("BgColour").Value, header_col.Attributes("FontSize").Value, header_col.Attributes("FontWeight").Value, header_col.Attributes("Colour").Value, 1))
+                                        MainTable.AddCell(CellDataCustomized(If(header_col.Attributes("Title").Value = "", "", groupRow3(header_col.Attributes("Title").Value)), header_col.Attributes("PrefixText").Value, header_col.Attributes("HorizontalAlignment").Value, header_col.Attributes("ColSpan").Value, header_col.Attributes("BgColour").Value, header_col.Attributes("FontSize").Value, header_col.Attributes("FontWeight").Value, header_col.Attributes("Colour").Value, 1))
                                     Next
-                                    Dim Product_Level_123 As DataTable = (From product In Product_Level_12.AsEnumerable() Where product.Field(Of Integer)(int_GroupingColumn3) = exeRow3(int_GroupingColumn3).ToString() Select product).CopyToDataTable()
+                                    Dim GroupRows_Level_123 As DataTable = (From row In GroupRows_Level_12.AsEnumerable() Where row.Field(Of Integer)(str_GroupingColumn3) = groupRow3(str_GroupingColumn3).ToString() Select row).CopyToDataTable()
                                     If bool_IsGroupingHeader4Present Then
-                                        Dim int_GroupingColumn4 As String = DirectCast(xmlMetaDoc.SelectSingleNode("//GroupingHeader4"), XmlElement).GetAttribute("GroupingColumn")
-                                        Dim grouping4 As System.Data.DataTable = Product_Level_123.AsEnumerable().GroupBy(Of Integer)(Function(i) i.Field(Of Integer)(int_GroupingColumn4)) _
+                                        Dim str_GroupingColumn4 As String = DirectCast(xmlMetaDoc.SelectSingleNode("//GroupingHeader4"), XmlElement).GetAttribute("GroupingColumn")
+                                        Dim grouping4 As System.Data.DataTable = GroupRows_Level_123.AsEnumerable().GroupBy(Of Integer)(Function(i) i.Field(Of Integer)(str_GroupingColumn4)) _
                                             .Select(Function(g) g.First()) _
                                             .CopyToDataTable()
 
-                                        For Each exeRow4 As DataRow In grouping4.Rows
+                                        For Each groupRow4 As DataRow In grouping4.Rows
                                             For Each header_col As XmlNode In xmlheadergroupingcolumns4
-                                                MainTable.AddCell(CellDataCustomized(If(header_col.Attributes("Title").Value = "", "", exeRow4(header_col.Attributes("Title").Value)), header_col.Attributes("PrefixText").Value, header_col.Attributes("HorizontalAlignment").Value, header_col.Attributes("ColSpan").Value, header_col.Attributes("BgColour").Value, header_col.Attributes("FontSize").Value, header_col.Attributes("FontWeight").Value, header_col.Attributes("Colour").Value, 1))
+                                                MainTable.AddCell(CellDataCustomized(If(header_col.Attributes("Title").Value = "", "", groupRow4(header_col.Attributes("Title").Value)), header_col.Attributes("PrefixText").Value, header_col.Attributes("HorizontalAlignment").Value, header_col.Attributes("ColSpan").Value, header_col.Attributes("BgColour").Value, header_col.Attributes("FontSize").Value, header_col.Attributes("FontWeight").Value, header_col.Attributes("Colour").Value, 1))
                                             Next
-                                            Dim Product_Level_1234 As DataTable = (From product In Product_Level_123.AsEnumerable() Where product.Field(Of Integer)(int_GroupingColumn4) = exeRow4(int_GroupingColumn4).ToString() Select product).CopyToDataTable()
+                                            Dim GroupRows_Level_1234 As DataTable = (From row In GroupRows_Level_123.AsEnumerable() Where row.Field(Of Integer)(str_GroupingColumn4) = groupRow4(str_GroupingColumn4).ToString() Select row).CopyToDataTable()
                                             ' Each data row gets one cell per GroupingData column,
                                             ' with no prefix text and RowSpan 1.
-                                            For Each exeRow1 As DataRow In Product_Level_1234.Rows
+                                            For Each dataRow As DataRow In GroupRows_Level_1234.Rows
                                                 For Each header_col As XmlNode In xmldataGroupingcolumns
-                                                    MainTable.AddCell(CellDataCustomized(If(header_col.Attributes("Title").Value = "", "", exeRow1(header_col.Attributes("Title").Value)), "", header_col.Attributes("HorizontalAlignment").Value, header_col.Attributes("ColSpan").Value, header_col.Attributes("BgColour").Value, header_col.Attributes("FontSize").Value, header_col.Attributes("FontWeight").Value, header_col.Attributes("Colour").Value, 1))
+                                                    MainTable.AddCell(CellDataCustomized(If(header_col.Attributes("Title").Value = "", "", dataRow(header_col.Attributes("Title").Value)), "", header_col.Attributes("HorizontalAlignment").Value, header_col.Attributes("ColSpan").Value, header_col.Attributes("BgColour").Value, header_col.Attributes("FontSize").Value, header_col.Attributes("FontWeight").Value, header_col.Attributes("Colour").Value, 1))
                                                 Next
                                             Next
                                             ' A subtotal is written only for the deepest level
@@ -210,22 +210,22 @@ Public Class PDFDevelopment
                                                         ' its Title column over this group's rows. Any other
                                                         ' column shows the Title text itself as a label. The
                                                         ' brackets allow column names that contain spaces.
-                                                        MainTable.AddCell(CellDataCustomized(If(footer_col.Attributes("ShowSum").Value = "1", Product_Level_1234.Compute("Sum([" & footer_col.Attributes("Title").Value & "])", String.Empty), footer_col.Attributes("Title").Value), "", footer_col.Attributes("HorizontalAlignment").Value, footer_col.Attributes("ColSpan").Value, footer_col.Attributes("BgColour").Value, footer_col.Attributes("FontSize").Value, footer_col.Attributes("FontWeight").Value, footer_col.Attributes("Colour").Value, 1))
+                                                        MainTable.AddCell(CellDataCustomized(If(footer_col.Attributes("ShowSum").Value = "1", GroupRows_Level_1234.Compute("Sum([" & footer_col.Attributes("Title").Value & "])", String.Empty), footer_col.Attributes("Title").Value), "", footer_col.Attributes("HorizontalAlignment").Value, footer_col.Attributes("ColSpan").Value, footer_col.Attributes("BgColour").Value, footer_col.Attributes("FontSize").Value, footer_col.Attributes("FontWeight").Value, footer_col.Attributes("Colour").Value, 1))
                                                     Next
                                                 End If
                                             End If
                                         Next
                                     Else
                                         ' With no level 4, the level-3 rows are the data rows.
-                                        For Each exeRow1 As DataRow In Product_Level_123.Rows
+                                        For Each dataRow As DataRow In GroupRows_Level_123.Rows
                                             For Each header_col As XmlNode In xmldataGroupingcolumns
-                                                MainTable.AddCell(CellDataCustomized(If(header_col.Attributes("Title").Value = "", "", exeRow1(header_col.Attributes("Title").Value)), "", header_col.Attributes("HorizontalAlignment").Value, header_col.Attributes("ColSpan").Value, header_col.Attributes("BgColour").Value, header_col.Attributes("FontSize").Value, header_col.Attributes("FontWeight").Value, header_col.Attributes("Colour").Value, 1))
+                                                MainTable.AddCell(CellDataCustomized(If(header_col.Attributes("Title").Value = "", "", dataRow(header_col.Attributes("Title").Value)), "", header_col.Attributes("HorizontalAlignment").Value, header_col.Attributes("ColSpan").Value, header_col.Attributes("BgColour").Value, header_col.Attributes("FontSize").Value, header_col.Attributes("FontWeight").Value, header_col.Attributes("Colour").Value, 1))
                                             Next
                                         Next
                                         If DirectCast(xmlMetaDoc.SelectSingleNode("//GroupingHeader3"), XmlElement).GetAttribute("ShowSum") = "1" Then
                                             If xmlMetaDoc.SelectSingleNode("//GroupingFooter") IsNot Nothing Then
                                                 For Each footer_col As XmlNode In xmlfooterGroupingcolumns
-                                                    MainTable.AddCell(CellDataCustomized(If(footer_col.Attributes("ShowSum").Value = "1", Product_Level_123.Compute("Sum([" & footer_col.Attributes("Title").Value & "])", String.Empty), footer_col.Attributes("Title").Value), "", footer_col.Attributes("HorizontalAlignment").Value, footer_col.Attributes("ColSpan").Value, footer_col.Attributes("BgColour").Value, footer_col.Attributes("FontSize").Value, footer_col.Attributes("FontWeight").Value, footer_col.Attributes("Colour").Value, 1))
+                                                    MainTable.AddCell(CellDataCustomized(If(footer_col.Attributes("ShowSum").Value = "1", GroupRows_Level_123.Compute("Sum([" & footer_col.Attributes("Title").Value & "])", String.Empty), footer_col.Attributes("Title").Value), "", footer_col.Attributes("HorizontalAlignment").Value, footer_col.Attributes("ColSpan").Value, footer_col.Attributes("BgColour").Value, footer_col.Attributes("FontSize").Value, footer_col.Attributes("FontWeight").Value, footer_col.Attributes("Colour").Value, 1))
                                                 Next
                                             End If
                                         End If
@@ -233,15 +233,15 @@ Public Class PDFDevelopment
                                 Next
                             Else
                                 ' With no level 3, the level-2 rows are the data rows.
-                                For Each exeRow1 As DataRow In Product_Level_12.Rows
+                                For Each dataRow As DataRow In GroupRows_Level_12.Rows
                                     For Each header_col As XmlNode In xmldataGroupingcolumns
-                                        MainTable.AddCell(CellDataCustomized(If(header_col.Attributes("Title").Value = "", "", exeRow1(header_col.Attributes("Title").Value)), "", header_col.Attributes("HorizontalAlignment").Value, header_col.Attributes("ColSpan").Value, header_col.Attributes("BgColour").Value, header_col.Attributes("FontSize").Value, header_col.Attributes("FontWeight").Value, header_col.Attributes("Colour").Value, 1))
+                                        MainTable.AddCell(CellDataCustomized(If(header_col.Attributes("Title").Value = "", "", dataRow(header_col.Attributes("Title").Value)), "", header_col.Attributes("HorizontalAlignment").Value, header_col.Attributes("ColSpan").Value, header_col.Attributes("BgColour").Value, header_col.Attributes("FontSize").Value, header_col.Attributes("FontWeight").Value, header_col.Attributes("Colour").Value, 1))
                                     Next
                                 Next
                                 If DirectCast(xmlMetaDoc.SelectSingleNode("//GroupingHeader2"), XmlElement).GetAttribute("ShowSum") = "1" Then
                                     If xmlMetaDoc.SelectSingleNode("//GroupingFooter") IsNot Nothing Then
                                         For Each footer_col As XmlNode In xmlfooterGroupingcolumns
-                                            MainTable.AddCell(CellDataCustomized(If(footer_col.Attributes("ShowSum").Value = "1", Product_Level_12.Compute("Sum([" & footer_col.Attributes("Title").Value & "])", String.Empty), footer_col.Attributes("Title").Value), "", footer_col.Attributes("HorizontalAlignment").Value, footer_col.Attributes("ColSpan").Value, footer_col.Attributes("BgColour").Value, footer_col.Attributes("FontSize").Value, footer_col.Attributes("FontWeight").Value, footer_col.Attributes("Colour").Value, 1))
+                                            MainTable.AddCell(CellDataCustomized(If(footer_col.Attributes("ShowSum").Value = "1", GroupRows_Level_12.Compute("Sum([" & footer_col.Attributes("Title").Value & "])", String.Empty), footer_col.Attributes("Title").Value), "", footer_col.Attributes("HorizontalAlignment").Value, footer_col.Attributes("ColSpan").Value, footer_col.Attributes("BgColour").Value, footer_col.Attributes("FontSize").Value, footer_col.Attributes("FontWeight").Value, footer_col.Attributes("Colour").Value, 1))
                                         Next
                                     End If
                                 End If
@@ -249,26 +249,26 @@ Public Class PDFDevelopment
                         Next
                     Else
                         ' With only level 1, its group rows are the data rows.
-                        For Each exeRow1 As DataRow In Product_Level_1.Rows
+                        For Each dataRow As DataRow In GroupRows_Level_1.Rows
                             For Each header_col As XmlNode In xmldataGroupingcolumns
-                                MainTable.AddCell(CellDataCustomized(If(header_col.Attributes("Title").Value = "", "", exeRow1(header_col.Attributes("Title").Value)), "", header_col.Attributes("HorizontalAlignment").Value, header_col.Attributes("ColSpan").Value, header_col.Attributes("BgColour").Value, header_col.Attributes("FontSize").Value, header_col.Attributes("FontWeight").Value, header_col.Attributes("Colour").Value, 1))
+                                MainTable.AddCell(CellDataCustomized(If(header_col.Attributes("Title").Value = "", "", dataRow(header_col.Attributes("Title").Value)), "", header_col.Attributes("HorizontalAlignment").Value, header_col.Attributes("ColSpan").Value, header_col.Attributes("BgColour").Value, header_col.Attributes("FontSize").Value, header_col.Attributes("FontWeight").Value, header_col.Attributes("Colour").Value, 1))
                             Next
                         Next
                         If DirectCast(xmlMetaDoc.SelectSingleNode("//GroupingHeader1"), XmlElement).GetAttribute("ShowSum") = "1" Then
                             If xmlMetaDoc.SelectSingleNode("//GroupingFooter") IsNot Nothing Then
                                 For Each footer_col As XmlNode In xmlfooterGroupingcolumns
-                                    MainTable.AddCell(CellDataCustomized(If(footer_col.Attributes("ShowSum").Value = "1", Product_Level_1.Compute("Sum([" & footer_col.Attributes("Title").Value & "])", String.Empty), footer_col.Attributes("Title").Value), "", footer_col.Attributes("HorizontalAlignment").Value, footer_col.Attributes("ColSpan").Value, footer_col.Attributes("BgColour").Value, footer_col.Attributes("FontSize").Value, footer_col.Attributes("FontWeight").Value, footer_col.Attributes("Colour").Value, 1))
+                                    MainTable.AddCell(CellDataCustomized(If(footer_col.Attributes("ShowSum").Value = "1", GroupRows_Level_1.Compute("Sum([" & footer_col.Attributes("Title").Value & "])", String.Empty), footer_col.Attributes("Title").Value), "", footer_col.Attributes("HorizontalAlignment").Value, footer_col.Attributes("ColSpan").Value, footer_col.Attributes("BgColour").Value, footer_col.Attributes("FontSize").Value, footer_col.Attributes("FontWeight").Value, footer_col.Attributes("Colour").Value, 1))
                                 Next
                             End If
                         End If
                     End If
                 Next
             Case "Normal"
-                For Each exeRow1 As DataRow In ds.Tables(2).Rows
+                For Each dataRow As DataRow In ds.Tables(2).Rows
                     For Each header_col As XmlNode In xmldataGroupingcolumns
                         ' Only Normal mode honours a RowSpan attribute on data columns, defaulting
                         ' to 1 when it is absent. Grouping mode always passes 1.
-                        MainTable.AddCell(CellDataCustomized(If(header_col.Attributes("Title").Value = "", "", exeRow1(header_col.Attributes("Title").Value)), "", header_col.Attributes("HorizontalAlignment").Value, header_col.Attributes("ColSpan").Value, header_col.Attributes("BgColour").Value, header_col.Attributes("FontSize").Value, header_col.Attributes("FontWeight").Value, header_col.Attributes("Colour").Value, If(header_col.Attributes("RowSpan") IsNot Nothing, header_col.Attributes("RowSpan").Value, 1)))
+                        MainTable.AddCell(CellDataCustomized(If(header_col.Attributes("Title").Value = "", "", dataRow(header_col.Attributes("Title").Value)), "", header_col.Attributes("HorizontalAlignment").Value, header_col.Attributes("ColSpan").Value, header_col.Attributes("BgColour").Value, header_col.Attributes("FontSize").Value, header_col.Attributes("FontWeight").Value, header_col.Attributes("Colour").Value, If(header_col.Attributes("RowSpan") IsNot Nothing, header_col.Attributes("RowSpan").Value, 1)))
                     Next
                 Next
         End Select
