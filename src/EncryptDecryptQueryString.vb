@@ -18,8 +18,7 @@ Public Class EncryptDecryptQueryString
             Dim cs As New CryptoStream(ms, des.CreateDecryptor(key, IV), CryptoStreamMode.Write)
             cs.Write(inputByteArray, 0, inputByteArray.Length)
             cs.FlushFinalBlock()
-            Dim objEncoding As Encoding = Encoding.UTF8
-            Return objEncoding.GetString(ms.ToArray())
+            Return Encoding.UTF8.GetString(ms.ToArray())
         Catch ex As Exception
             Throw
         End Try

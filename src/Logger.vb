@@ -40,16 +40,16 @@ Public Class Logger
         ' The file name holds only the date, so a new file starts each day.
         Dim strTxtFileName As String = System.Web.Hosting.HostingEnvironment.ApplicationPhysicalPath & "\" & "HighriseReportingService" & "\" & [String].Format("{0:yyyy-MM-dd}", DateTime.Now) & " ReportingService.log"
 
-        Dim sbTraceRecord As String = [String].Format("{0:yyyy-MM-dd HH:mm:ss} __ {1}", DateTime.Now, strContent)
+        Dim strTraceRecord As String = [String].Format("{0:yyyy-MM-dd HH:mm:ss} __ {1}", DateTime.Now, strContent)
         ' One writer at a time, whichever Logger object it comes through: the file allows one.
         SyncLock padlock
             If Not File.Exists(strTxtFileName) Then
                 Using sw As StreamWriter = File.CreateText(strTxtFileName)
-                    sw.WriteLine(sbTraceRecord)
+                    sw.WriteLine(strTraceRecord)
                 End Using
             Else
                 Using sw As StreamWriter = File.AppendText(strTxtFileName)
-                    sw.WriteLine(sbTraceRecord)
+                    sw.WriteLine(strTraceRecord)
                 End Using
 
             End If

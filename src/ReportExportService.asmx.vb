@@ -75,7 +75,7 @@ Public Class ReportExportService
 
             If IO.File.Exists(AbsolutePathForReport) Then
                 objLogger.WriteToFile("ExportReportToPDF:------> IF Part Start" & strLetterFormatTemplate)
-                Dim objExportOptions As New CrystalDecisions.Shared.ExportOptions()
+                Dim objExportOptions As CrystalDecisions.Shared.ExportOptions
                 Dim objExportFile As New CrystalDecisions.Shared.DiskFileDestinationOptions()
                 Dim objFormatOptions As New CrystalDecisions.Shared.PdfRtfWordFormatOptions
                 objReportDocument = New CrystalDecisions.CrystalReports.Engine.ReportDocument()
@@ -123,11 +123,11 @@ Public Class ReportExportService
 
         Catch ex As Exception
             objLogger.WriteToFile("Report Exception : " & ex.ToString)
-            If (ex.Message.ToString.Trim.Contains("Load report")) Then
+            If (ex.Message.Trim.Contains("Load report")) Then
                 objAppPool = New AppPool
-                Dim strRes As String = objAppPool.Recycle
+                objAppPool.Recycle()
                 strOutput = "Recycle"
-            ElseIf (ex.Message.ToString.Trim.Contains("Invalid index. (Exception from HRESULT:")) Then
+            ElseIf (ex.Message.Trim.Contains("Invalid index. (Exception from HRESULT:")) Then
                 strOutput = "Incorrect/Unsupported Report Format Found."
             Else
                 strOutput = ex.Message
@@ -158,7 +158,7 @@ Public Class ReportExportService
 
             If IO.File.Exists(AbsolutePathForReport) Then
                 objLogger.WriteToFile("With Service  ExportReportToPDF:------> IF Part Start" & strLetterFormatTemplate)
-                Dim objExportOptions As New CrystalDecisions.Shared.ExportOptions()
+                Dim objExportOptions As CrystalDecisions.Shared.ExportOptions
                 Dim objExportFile As New CrystalDecisions.Shared.DiskFileDestinationOptions()
                 Dim objFormatOptions As New CrystalDecisions.Shared.PdfRtfWordFormatOptions
                 objReportDocument = New CrystalDecisions.CrystalReports.Engine.ReportDocument()
@@ -204,12 +204,12 @@ Public Class ReportExportService
             End If
         Catch ex As Exception
             objLogger.WriteToFile("With Service Report Exception : " & ex.ToString)
-            If (ex.Message.ToString.Trim.Contains("Load report")) Then
+            If (ex.Message.Trim.Contains("Load report")) Then
                 objAppPool = New AppPool
-                Dim strRes As String = objAppPool.RecycleWithService
+                objAppPool.RecycleWithService()
                 objResp.IsSuccess = False
                 objResp.ClientMessage = "Recycle"
-            ElseIf (ex.Message.ToString.Trim.Contains("Invalid index. (Exception from HRESULT:")) Then
+            ElseIf (ex.Message.Trim.Contains("Invalid index. (Exception from HRESULT:")) Then
                 objResp.IsSuccess = True
                 objResp.ClientMessage = "Incorrect/Unsupported Report Format Found."
             Else

@@ -2,9 +2,7 @@ Imports Microsoft.VisualBasic
 Public Class ResourceFactory
 
     Public Sub New(ByVal ResourceURLS As System.Collections.Generic.List(Of ResourceURL))
-        Dim basepath As String
         Dim ModuleName As String = "Highrise"
-        basepath = Services.GetBaseURL()
 
         ResourceURLS.Add(New ResourceURL("text/css", "stylesheet", Services.GetBaseURL() + "/" + ModuleName.Trim() + "/Resources/Style/Plugins/Header/bootstrap/bootstrap.min.css"))
         ResourceURLS.Add(New ResourceURL("text/css", "stylesheet", Services.GetBaseURL() + "/" + ModuleName.Trim() + "/Resources/Style/Stylesheet/CSS/style.css"))
