@@ -194,9 +194,9 @@ Public Class PDFDevelopment
                                             Dim GroupRows_Level_1234 As DataTable = (From row In GroupRows_Level_123.AsEnumerable() Where row.Field(Of Integer)(str_GroupingColumn4) = groupRow4(str_GroupingColumn4).ToString() Select row).CopyToDataTable()
                                             ' Each data row gets one cell per GroupingData column,
                                             ' with no prefix text and RowSpan 1.
-                                            For Each dataRow As DataRow In GroupRows_Level_1234.Rows
+                                            For Each detailRow As DataRow In GroupRows_Level_1234.Rows
                                                 For Each header_col As XmlNode In xmldataGroupingcolumns
-                                                    MainTable.AddCell(CellDataCustomized(If(header_col.Attributes("Title").Value = "", "", dataRow(header_col.Attributes("Title").Value)), "", header_col.Attributes("HorizontalAlignment").Value, header_col.Attributes("ColSpan").Value, header_col.Attributes("BgColour").Value, header_col.Attributes("FontSize").Value, header_col.Attributes("FontWeight").Value, header_col.Attributes("Colour").Value, 1))
+                                                    MainTable.AddCell(CellDataCustomized(If(header_col.Attributes("Title").Value = "", "", detailRow(header_col.Attributes("Title").Value)), "", header_col.Attributes("HorizontalAlignment").Value, header_col.Attributes("ColSpan").Value, header_col.Attributes("BgColour").Value, header_col.Attributes("FontSize").Value, header_col.Attributes("FontWeight").Value, header_col.Attributes("Colour").Value, 1))
                                                 Next
                                             Next
                                             ' A subtotal is written only for the deepest level
@@ -217,9 +217,9 @@ Public Class PDFDevelopment
                                         Next
                                     Else
                                         ' With no level 4, the level-3 rows are the data rows.
-                                        For Each dataRow As DataRow In GroupRows_Level_123.Rows
+                                        For Each detailRow As DataRow In GroupRows_Level_123.Rows
                                             For Each header_col As XmlNode In xmldataGroupingcolumns
-                                                MainTable.AddCell(CellDataCustomized(If(header_col.Attributes("Title").Value = "", "", dataRow(header_col.Attributes("Title").Value)), "", header_col.Attributes("HorizontalAlignment").Value, header_col.Attributes("ColSpan").Value, header_col.Attributes("BgColour").Value, header_col.Attributes("FontSize").Value, header_col.Attributes("FontWeight").Value, header_col.Attributes("Colour").Value, 1))
+                                                MainTable.AddCell(CellDataCustomized(If(header_col.Attributes("Title").Value = "", "", detailRow(header_col.Attributes("Title").Value)), "", header_col.Attributes("HorizontalAlignment").Value, header_col.Attributes("ColSpan").Value, header_col.Attributes("BgColour").Value, header_col.Attributes("FontSize").Value, header_col.Attributes("FontWeight").Value, header_col.Attributes("Colour").Value, 1))
                                             Next
                                         Next
                                         If DirectCast(xmlMetaDoc.SelectSingleNode("//GroupingHeader3"), XmlElement).GetAttribute("ShowSum") = "1" Then
@@ -233,9 +233,9 @@ Public Class PDFDevelopment
                                 Next
                             Else
                                 ' With no level 3, the level-2 rows are the data rows.
-                                For Each dataRow As DataRow In GroupRows_Level_12.Rows
+                                For Each detailRow As DataRow In GroupRows_Level_12.Rows
                                     For Each header_col As XmlNode In xmldataGroupingcolumns
-                                        MainTable.AddCell(CellDataCustomized(If(header_col.Attributes("Title").Value = "", "", dataRow(header_col.Attributes("Title").Value)), "", header_col.Attributes("HorizontalAlignment").Value, header_col.Attributes("ColSpan").Value, header_col.Attributes("BgColour").Value, header_col.Attributes("FontSize").Value, header_col.Attributes("FontWeight").Value, header_col.Attributes("Colour").Value, 1))
+                                        MainTable.AddCell(CellDataCustomized(If(header_col.Attributes("Title").Value = "", "", detailRow(header_col.Attributes("Title").Value)), "", header_col.Attributes("HorizontalAlignment").Value, header_col.Attributes("ColSpan").Value, header_col.Attributes("BgColour").Value, header_col.Attributes("FontSize").Value, header_col.Attributes("FontWeight").Value, header_col.Attributes("Colour").Value, 1))
                                     Next
                                 Next
                                 If DirectCast(xmlMetaDoc.SelectSingleNode("//GroupingHeader2"), XmlElement).GetAttribute("ShowSum") = "1" Then
@@ -249,9 +249,9 @@ Public Class PDFDevelopment
                         Next
                     Else
                         ' With only level 1, its group rows are the data rows.
-                        For Each dataRow As DataRow In GroupRows_Level_1.Rows
+                        For Each detailRow As DataRow In GroupRows_Level_1.Rows
                             For Each header_col As XmlNode In xmldataGroupingcolumns
-                                MainTable.AddCell(CellDataCustomized(If(header_col.Attributes("Title").Value = "", "", dataRow(header_col.Attributes("Title").Value)), "", header_col.Attributes("HorizontalAlignment").Value, header_col.Attributes("ColSpan").Value, header_col.Attributes("BgColour").Value, header_col.Attributes("FontSize").Value, header_col.Attributes("FontWeight").Value, header_col.Attributes("Colour").Value, 1))
+                                MainTable.AddCell(CellDataCustomized(If(header_col.Attributes("Title").Value = "", "", detailRow(header_col.Attributes("Title").Value)), "", header_col.Attributes("HorizontalAlignment").Value, header_col.Attributes("ColSpan").Value, header_col.Attributes("BgColour").Value, header_col.Attributes("FontSize").Value, header_col.Attributes("FontWeight").Value, header_col.Attributes("Colour").Value, 1))
                             Next
                         Next
                         If DirectCast(xmlMetaDoc.SelectSingleNode("//GroupingHeader1"), XmlElement).GetAttribute("ShowSum") = "1" Then
@@ -264,11 +264,11 @@ Public Class PDFDevelopment
                     End If
                 Next
             Case "Normal"
-                For Each dataRow As DataRow In ds.Tables(2).Rows
+                For Each detailRow As DataRow In ds.Tables(2).Rows
                     For Each header_col As XmlNode In xmldataGroupingcolumns
                         ' Only Normal mode honours a RowSpan attribute on data columns, defaulting
                         ' to 1 when it is absent. Grouping mode always passes 1.
-                        MainTable.AddCell(CellDataCustomized(If(header_col.Attributes("Title").Value = "", "", dataRow(header_col.Attributes("Title").Value)), "", header_col.Attributes("HorizontalAlignment").Value, header_col.Attributes("ColSpan").Value, header_col.Attributes("BgColour").Value, header_col.Attributes("FontSize").Value, header_col.Attributes("FontWeight").Value, header_col.Attributes("Colour").Value, If(header_col.Attributes("RowSpan") IsNot Nothing, header_col.Attributes("RowSpan").Value, 1)))
+                        MainTable.AddCell(CellDataCustomized(If(header_col.Attributes("Title").Value = "", "", detailRow(header_col.Attributes("Title").Value)), "", header_col.Attributes("HorizontalAlignment").Value, header_col.Attributes("ColSpan").Value, header_col.Attributes("BgColour").Value, header_col.Attributes("FontSize").Value, header_col.Attributes("FontWeight").Value, header_col.Attributes("Colour").Value, If(header_col.Attributes("RowSpan") IsNot Nothing, header_col.Attributes("RowSpan").Value, 1)))
                     Next
                 Next
         End Select
